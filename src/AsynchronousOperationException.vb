@@ -59,8 +59,8 @@ Namespace RenroNor
         ''' The <see cref="Runtime.Serialization.StreamingContext">information</see> that 
         ''' contains contextual information about the source or destination.
         ''' </param>
-        Protected Sub New(ByVal info As Runtime.Serialization.SerializationInfo, _
-             ByVal context As Runtime.Serialization.StreamingContext)
+        Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, _
+             ByVal context As System.Runtime.Serialization.StreamingContext)
 
             ' Required so the serializable exception can be rebuilt on deserialization, for
             ' example when it crosses an application domain boundary.

@@ -383,7 +383,7 @@ namespace RenroNor.Registry
 		/// </summary>
 		internal static RegistryKey OpenBaseKey(nint hKey)
 		{
-			long hKeyIntegerValue = hKey.ToInt64();
+			long hKeyIntegerValue = (long)hKey;
 			int index = 0;
 			string rootKeyName = null;
 
@@ -2161,7 +2161,7 @@ namespace RenroNor.Registry
 			// The handle is closed right away, because this overload only answers yes or no.
 			if (result != IntPtr.Zero)
 			{
-				NativeMethods.CloseHandle(result);
+				NativeMethods.RegCloseKey(result);
 			}
 			return isExist;
 		}
@@ -2522,13 +2522,14 @@ namespace RenroNor.Registry
 			// into it, then delete the old tree.
 			RegistryKey hOpenedKey	= RegistryDatabase.OpenBaseKey(RootKeyName);
 			RegistryKey registryKey	= null;
+			// This existence check counts an access-denied key as existing.
+			if (hOpenedKey.QueryOnKeyExist(newName))
+			{
+				hOpenedKey.Close();
+				throw new InvalidOperationException(string.Format("The registry key with name {0} already exists.", newName));
+			}
 			try
 			{
-				// This existence check counts an access-denied key as existing.
-				if (hOpenedKey.QueryOnKeyExist(newName))
-				{
-					throw new InvalidOperationException(string.Format("The registry key with name {0} already exists.", newName));
-				}
 				registryKey = hOpenedKey.CreateSubKey(newName);
 				if (registryKey == null)
 				{
@@ -2541,8 +2542,7 @@ namespace RenroNor.Registry
 			}
 			catch
 			{
-				// Any failure in the try block removes the newName tree and rethrows. This
-				// includes the "already exists" check above.
+				// Any failure in the try block removes the newName tree and rethrows.
 				hOpenedKey.DeleteSubKeyTree(newName);
 				throw;
 			}
@@ -2635,8 +2635,7 @@ namespace RenroNor.Registry
 				RegistryKeyList keys				= new RegistryKeyList(hOpenedKey, ShortName);
 				RegistryKeyEnumeratorEx enumerator	= keys.GetEnumerator();
 				ValueEntry[] values					= null;
-				// 0x10000000: GENERIC_ALL, 0x80: FILE_ATTRIBUTE_NORMAL
-				fsOfFile = new System.IO.FileStream(ExportFile.Create(filePath, 0x10000000, FileAccess.Write, IntPtr.Zero, System.IO.FileMode.Create, 0x80, 0), FileAccess.Write);
+				fsOfFile = new System.IO.FileStream(filePath, System.IO.FileMode.Create, FileAccess.Write);
 				swOfFile = new StreamWriter(fsOfFile);
 				swOfFile.BaseStream.Seek(0, SeekOrigin.End);
 				// This header line marks the file as a regedit export, and each key follows as a
@@ -2704,8 +2703,7 @@ namespace RenroNor.Registry
 			{
 				RegistryKeyEnumeratorEx enumerator	= keys.GetEnumerator();
 				ValueEntry[] values					= null;
-				// 0x10000000: GENERIC_ALL, 0x80: FILE_ATTRIBUTE_NORMAL
-				fsOfFile = new System.IO.FileStream(ExportFile.Create(filePath, 0x10000000, FileAccess.Write, IntPtr.Zero, System.IO.FileMode.Create, 0x80, 0), FileAccess.Write);
+				fsOfFile = new System.IO.FileStream(filePath, System.IO.FileMode.Create, FileAccess.Write);
 				// Builds <registry computer user><root name><key name>…values…</key>… with one key
 				// element per enumerated path. WriteEndDocument closes the open elements.
 				xwOfFile = new XmlTextWriter(fsOfFile, null);
@@ -2808,9 +2806,9 @@ namespace RenroNor.Registry
 			{
 				if (IntPtr.Size == 4)
 				{
-					return "0x" + this.hKey.ToInt32().ToString("x8");
+					return "0x" + ((int)this.hKey).ToString("x8");
 				}
-				return "0x" + ((nint)this.hKey).ToInt64().ToString("x8");
+				return "0x" + ((long)this.hKey).ToString("x8");
 			}
 			return null;
 		}
@@ -2859,6 +2857,14 @@ namespace RenroNor.Registry
 		/// <value>
 		///		A string.
 		/// </value>
+		public string MachineName
+		{
+			get
+			{
+				return machinename ?? ".";
+			}
+		}
+
 		public string FullName
 		{
 			get

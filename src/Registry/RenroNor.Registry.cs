@@ -8,9 +8,6 @@ using System.Diagnostics.CodeAnalysis;
 using System.Security.Permissions;
 using System.Security.AccessControl;
 using System.Threading;
-using NativeRegistry = RenroNor.Runtime.InteropServices.NativeRegistry;
-using RegistryIntrinsic = RenroNor.Runtime.InteropServices.RegistryIntrinsic;
-using RenroNor.Security;
 
 namespace RenroNor.Registry {
   // *******************************
@@ -48,11 +45,11 @@ namespace RenroNor.Registry {
   [Serializable, Flags]
   public enum SearchFilters {
     /// <summary>No matches returned.</summary>
-    Key,                      
+    Key = 1,
     /// <summary>Return value name matches.</summary>
-    Value,                    
+    Value = 2,
     /// <summary>Return data name matches.</summary>
-    Data                      
+    Data = 4
   }
 
   /// <summary>Defines the system key under which a given 
