@@ -906,10 +906,9 @@ namespace RenroNor.Registry
 			}
 			int Win32ErrorCode = 0;
 			int type = (int)dataType;
-			// Types up to REG_DWORD, and REG_MULTI_SZ, are delegated to the two-argument overload.
-			// That overload picks the stored type from the runtime type of data, so dataType only
-			// selects this branch.
-			if (type <= NativeMethods.REG_DWORD || type == NativeMethods.REG_MULTI_SZ)
+			// Types up to REG_DWORD but REG_EXPAND_SZ, and REG_MULTI_SZ, are delegated to the
+			// two-argument overload, which picks the stored type from the runtime type of data.
+			if ((type <= NativeMethods.REG_DWORD && type != NativeMethods.REG_EXPAND_SZ) || type == NativeMethods.REG_MULTI_SZ)
 			{
 				this.SetValue(valueName, data);
 				return;
@@ -923,13 +922,13 @@ namespace RenroNor.Registry
 				}
 				else
 				{
-					// A byte[] is taken as is. Otherwise only an int, or a string with REG_LINK,
-					// is accepted.
+					// A byte[] is taken as is. Otherwise only an int, or a string with REG_LINK
+					// or REG_EXPAND_SZ, is accepted.
 					if (data.GetType() == typeof(int))
 					{
 						DWORD = (int)data;
 					}
-					else if ((data.GetType() == typeof(string)) && type == 6)
+					else if ((data.GetType() == typeof(string)) && (type == 6 || type == NativeMethods.REG_EXPAND_SZ))
 					{
 						sz = (string)data;
 					}
@@ -942,10 +941,11 @@ namespace RenroNor.Registry
 				switch (type)
 				{
 					case 6: // REG_LINK
+					case NativeMethods.REG_EXPAND_SZ:
 					{
-						// REG_LINK is written as UTF-16 with a byte count of length times 2, so no
-						// terminator is included.
-						Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, 6, sz, (sz.Length * 2));
+						// REG_LINK and REG_EXPAND_SZ are written as UTF-16 with a byte count of
+						// length times 2, so no terminator is included.
+						Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, type, sz, (sz.Length * 2));
 						break;
 					}
 					case 5: // REG_DWORD_BIG_ENDIAN
