@@ -29,6 +29,23 @@ namespace RenroNor.Registry
 			}
 		}
 
+		/// <summary>Appends the .reg line of a value in the notation of its type: as above for
+		/// strings, dwords and binary data, hex(type): for every other type.</summary>
+		internal static void ToText(string name, ValueEntry value, ref StringBuilder text)
+		{
+			switch (value.Type)
+			{
+				case RegistryValueType.String:
+				case RegistryValueType.Dword:
+				case RegistryValueType.Binary:
+					ToText(name, value.Data, ref text);
+					break;
+				default:
+					text.Append(string.IsNullOrEmpty(name) ? "@" : Quote(name)).Append("=hex(").Append(((int)value.Type).ToString("x")).Append("):").Append(Hex(value.RawValue));
+					break;
+			}
+		}
+
 		/// <summary>Writes a value element with its name, its kind and its data.</summary>
 		internal static void ToXml(string name, object data, ref XmlTextWriter writer)
 		{

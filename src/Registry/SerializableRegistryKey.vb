@@ -176,7 +176,7 @@ Namespace RenroNor.Registry
             ' captured tree are reported through ReadException.
             Try
                 actualParent = RegistryDatabase.OpenRemoteBaseKey(baseKey, machine)
-                key = actualParent.OpenSubKey(subKeyName, False, True)
+                key = actualParent.OpenSubKey(subKeyName, False)
 
                 ' Runs before Finally, which closes the child key first and then its parent, even
                 ' when capture throws.
@@ -199,7 +199,7 @@ Namespace RenroNor.Registry
             m_machineName = key.MachineName
 
             'Capture base key and path
-            m_baseKey = RegistryDatabase.HiveKeyNames(key.BaseKey)
+            m_baseKey = RegistryDatabase.HiveKeyNames(key.RootKeyName)
             ' Overridable, so the XML subclass can store a short name here instead of the full
             ' path.
             m_currentName = NormalizeName(key)
@@ -210,7 +210,7 @@ Namespace RenroNor.Registry
             Try
                 m_values = key.QueryMultipleValues
             Catch ex As System.Exception
-                OnReadException(New RegistryReadExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.BaseKey), key.ShortName, ex))
+                OnReadException(New RegistryReadExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.RootKeyName), key.ShortName, ex))
             End Try
 
             m_keyNames = key.QuerySubKeyNames()
@@ -229,7 +229,7 @@ Namespace RenroNor.Registry
             For i = 0 To m_keyNames.Length - 1
 
                 Try
-                    Using subKey As RegistryKey = key.OpenSubKey(m_keyNames(i), False, True)
+                    Using subKey As RegistryKey = key.OpenSubKey(m_keyNames(i), False)
                         ' Creates the runtime type of Me, so a Binary or Xml root gets children of
                         ' its own type and their overrides apply.
                         m_keys(i) = CreateInstance(Nothing)
@@ -243,7 +243,7 @@ Namespace RenroNor.Registry
                     ' with no values and no children, and WriteToRegistry still creates it.
                     m_keys(i) = CreateInstance(Nothing)
                     m_keys(i).MakeEmptyInstance(BaseKey, MachineName, RegistryPathBuilder.Combine(NormalizeName(key), m_keyNames(i)))
-                    OnReadException(New RegistryReadExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.BaseKey), RegistryPathBuilder.Combine(key.ShortName, m_keyNames(i)), ex))
+                    OnReadException(New RegistryReadExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.RootKeyName), RegistryPathBuilder.Combine(key.ShortName, m_keyNames(i)), ex))
                 End Try
 
             Next
@@ -482,7 +482,7 @@ Namespace RenroNor.Registry
                     Try
                         key.SetValue(Values(i).Name, Values(i).Data, Values(i).Type)
                     Catch ex As System.Exception
-                        OnWriteException(New RegistryWriteExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.BaseKey), key.ShortName, ex))
+                        OnWriteException(New RegistryWriteExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.RootKeyName), key.ShortName, ex))
                     End Try
                 Next
             End If
@@ -496,7 +496,7 @@ Namespace RenroNor.Registry
                             Keys(i).WriteToRegistry(k)
                         End Using
                     Catch ex As System.Exception
-                        OnWriteException(New RegistryWriteExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.BaseKey), RegistryPathBuilder.Combine(key.ShortName, m_keyNames(i)), ex))
+                        OnWriteException(New RegistryWriteExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.RootKeyName), RegistryPathBuilder.Combine(key.ShortName, m_keyNames(i)), ex))
                     End Try
                 Next
             End If
@@ -716,7 +716,7 @@ Namespace RenroNor.Registry
         Protected Overrides Function NormalizeName(ByVal key As RegistryKey) As String
             If key.IsRootKey Then
                 IsRooted = True
-                Return key.BaseKey
+                Return key.RootKeyName
             End If
             Return key.ShortName
         End Function
