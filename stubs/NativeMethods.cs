@@ -82,7 +82,14 @@ namespace RenroNor.Runtime.InteropServices
 			{
 				hives[i] = new Key { Name = string.Empty };
 			}
-			if (File.Exists(storePath))
+			if (!File.Exists(storePath))
+			{
+				// A new store starts with the keys that every Windows registry has.
+				hives[1].Children.Add(new Key { Name = "Software", Parent = hives[1] });
+				hives[2].Children.Add(new Key { Name = "SOFTWARE", Parent = hives[2] });
+				hives[2].Children.Add(new Key { Name = "SYSTEM", Parent = hives[2] });
+			}
+			else
 			{
 				using (BinaryReader reader = new BinaryReader(File.OpenRead(storePath), Encoding.UTF8))
 				{

@@ -147,7 +147,7 @@ Namespace RenroNor.Registry
             panret.Nodes.Clear()
             Try
                 baseKey = Me.OpenBaseKey(panret.MachineName, panret.BaseKey)
-                key = baseKey.OpenSubKey(panret.SubKeyPath, False, True)
+                key = baseKey.OpenSubKey(panret.SubKeyPath, False)
                 keyNames = key.QuerySubKeyNames()
                 System.Array.Sort(keyNames)
                 Dim i As Integer

@@ -112,7 +112,7 @@ Namespace RenroNor.Registry.Design
         Public Shared Function Parse(ByVal value As String) As SelectionNode
             If value Is Nothing Then Throw New ArgumentNullException("value")
 
-            Dim i As Integer = value.IndexOf(System.IO.Path.DirectorySeparatorChar)
+            Dim i As Integer = value.IndexOf("\"c)
             Dim hiveKey As RegistryHive = 0
             Dim keyPath As String = String.Empty
 

@@ -45,8 +45,8 @@ Namespace RenroNor.Registry.Dialogs
             Me.m_browser.Description = m_descriptionText
             ' Wraps the native owner handle so the form can be shown modal to that window.
             Dim result As System.Windows.Forms.DialogResult = Me.m_browser.ShowDialog(New RenroNor.Windows.Forms.WindowWrapper(hWndOwner))
-            ' Parsed whatever the result is, so RegistryPath also changes when the user cancels.
-            m_selectedNode = RenroNor.Registry.Design.SelectionNode.Parse(Me.m_browser.ResourcePath)
+            ' Parsed only on OK, so RegistryPath stays as it was when the user cancels.
+            If result = System.Windows.Forms.DialogResult.OK Then m_selectedNode = RenroNor.Registry.Design.SelectionNode.Parse(Me.m_browser.ResourcePath)
             Return result = System.Windows.Forms.DialogResult.OK
         End Function
 

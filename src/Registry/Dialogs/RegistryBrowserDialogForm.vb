@@ -56,13 +56,13 @@ Namespace RenroNor.Registry.Dialogs
 
 		Public ReadOnly Property HiveMenu() As ContextMenu
 			Get
-				Return Me.hiveMenu
+				Return MyBase.hiveMenu
 			End Get
 		End Property
 
 		Public ReadOnly Property MachineMenu() As ContextMenu
 			Get
-				Return Me.machineMenu
+				Return MyBase.machineMenu
 			End Get
 		End Property
 

@@ -228,10 +228,10 @@ Public Class RegistryDialogBase
                     parentNode.MachineName, parentNode.BaseKey)
 
                 ' If subkey with that name or subkey already exist.
-                If baseKey.ContainsSubkey( _
+                If baseKey.QueryOnKeyExist( _
                     parentNode.SubKeyPath & Me.registryTree.PathSeparator & ea.Label, _
-                    (RegistryRights.CreateSubKey Or RegistryRights.EnumerateSubKeys Or RegistryRights.Notify Or RegistryRights.QueryValues Or RegistryRights.ReadPermissions Or RegistryRights.SetValue), _
-                    subKey) Then
+                    subKey, _
+                    (RegistryRights.CreateSubKey Or RegistryRights.EnumerateSubKeys Or RegistryRights.Notify Or RegistryRights.QueryValues Or RegistryRights.ReadPermissions Or RegistryRights.SetValue)) Then
 
                     ' Check whether the found key is the subkey of the parent (rather than the base key).
                     If subKey.FullName.EndsWith(parentNode.SubKeyPath & Me.registryTree.PathSeparator & ea.Label) Then
@@ -247,7 +247,9 @@ Public Class RegistryDialogBase
 
                 ' Rename the key.
                 subKey = baseKey.OpenSubKey(node.SubKeyPath)
-                subKey = RegistryKey.RenameKey(subKey, ea.Label)
+                subKey.RenameKey(RegistryPathBuilder.Combine(parentNode.SubKeyPath, ea.Label))
+                subKey.Close()
+                subKey = baseKey.OpenSubKey(RegistryPathBuilder.Combine(parentNode.SubKeyPath, ea.Label))
                 subKey.Flush()
 
                 ' Rename descendant subkeys paths if exist.
@@ -362,8 +364,8 @@ Public Class RegistryDialogBase
             Using saveKey As RegistryKey = Me.registryTree.OpenBaseKey(parentNode.MachineName, parentNode.BaseKey)
                 ' The node is removed only if the key existed and its tree was deleted, so the
                 ' tree never drops a node whose key is still there.
-                If saveKey.ContainsSubkey(node.SubKeyPath) Then
-                    saveKey.DeleteSubKeyTree(node.SubKeyPath, Nothing)
+                If saveKey.QueryOnKeyExist(node.SubKeyPath) Then
+                    saveKey.DeleteSubKeyTree(node.SubKeyPath)
                     parentNode.Nodes.Remove(Me.registryTree.SelectedNode)
                 End If
             End Using
@@ -658,7 +660,7 @@ Public Class RegistryDialogBase
     ''' <summary>
     ''' On Windows this is a backslash, the same separator registry paths use.
     ''' </summary>
-    Private Shared ReadOnly separators() As Char = {Path.DirectorySeparatorChar}
+    Private Shared ReadOnly separators() As Char = {"\"c}
 
 #End Region
 

@@ -62,13 +62,16 @@ Namespace RenroNor.Windows.Forms
             Dim worker As New Thread(begin)
             ' The apartment must be set before Start is called.
             worker.ApartmentState = ApartmentState.STA ''(required by some UI local apps)
-            ' The worker starts before ShowDialog, which blocks until the worker closes the form
-            ' or the user closes it first; m_finished tells the two cases apart.
-            worker.Start()
+            ' The worker starts once the form is shown, so its closing Invoke always finds the
+            ' window handle. ShowDialog blocks until the worker closes the form or the user
+            ' closes it first; m_finished tells the two cases apart.
+            Dim start As EventHandler = Sub(sender, e) If Visible Then worker.Start()
+            AddHandler VisibleChanged, start
 
             '' Display this form dialog that will be closed after final state of the complete 
             '' proceed operation.
             ShowDialog(owner)
+            RemoveHandler VisibleChanged, start
 
             '' When method proceed has been finished check the operation 
             '' state and whether any exceptions was thrown.
