@@ -15,7 +15,7 @@ Namespace RenroNor.Registry
 
     ''' <summary> Imparts information about a specific type of registry key, also provides comparison features. </summary>
     <Serializable()> _
-    Public Class ComparableRegistryKey : Inherits MarshalByRefObject : Implements IComparable, IEnumerable
+    Public Class ComparableRegistryKey : Inherits MarshalByRefObject : Implements System.IComparable, IEnumerable
 #Region " nested classes "
 
         '////////////////////////////////////////////////////////////////////////////////////////////////////
@@ -300,7 +300,7 @@ Namespace RenroNor.Registry
                     ' The matched link can be returned only because Keys enumerates with a
                     ' DoubleLinkListEnumerator.
                     Return DirectCast(enumerator, DoubleLinkListEnumerator).GetDoubleLink()
-                ElseIf DirectCast(comparable, IComparable).CompareTo(other) = 0 Then
+                ElseIf DirectCast(comparable, System.IComparable).CompareTo(other) = 0 Then
                     Return DirectCast(enumerator, DoubleLinkListEnumerator).GetDoubleLink()
                 ElseIf traverse Then
                     result = Find(comparable, other, comparer, traverse)
@@ -385,7 +385,7 @@ Namespace RenroNor.Registry
                 Else
                     key1 = RegistryDatabase.OpenBaseKey(baseKey)
                 End If
-                key2 = key1.OpenSubKey(subKeyName, False, True)  'read only and no throw on open
+                key2 = key1.OpenSubKey(subKeyName, False)  'read only and no throw on open
                 Me.CaptureRegistry(key2)
 
             Finally
@@ -406,7 +406,7 @@ Namespace RenroNor.Registry
             End If
 
             ' major specification
-            Me.BaseKey = RegistryDatabase.HiveKeyNames(key.BaseKey)
+            Me.BaseKey = RegistryDatabase.HiveKeyNames(key.RootKeyName)
             Me.CurrentName = key.ShortName
             Me.LastWriteTime = key.LastWriteTime
             'minor specifications
@@ -423,7 +423,7 @@ Namespace RenroNor.Registry
                 Dim subKey As RegistryKey = Nothing
 
                 Try
-                    subKey = key.OpenSubKey(keyName, False, True)
+                    subKey = key.OpenSubKey(keyName, False)
                     ' The child is a plain ComparableRegistryKey, so read failures below the
                     ' direct children go to its OnReadException, not to an override in a derived
                     ' class.
@@ -437,7 +437,7 @@ Namespace RenroNor.Registry
                     Keys.InsertTail(New DoubleLink(Keys, other))
 
                     Me.OnReadException(New RegistryReadExceptionEventArgs(key.MachineName, _
-                        RegistryDatabase.HiveKeyNames(key.BaseKey), _
+                        RegistryDatabase.HiveKeyNames(key.RootKeyName), _
                         RegistryPathBuilder.Combine(key.ShortName, keyName), ex))
 
                 Finally
@@ -520,7 +520,7 @@ Namespace RenroNor.Registry
             Try
                 ' OpenSubKey is called on the hive key with CurrentName, so CurrentName must hold
                 ' the whole path below the hive, not just the last segment.
-                subKey = baseKey.OpenSubKey(other.CurrentName, False, True)
+                subKey = baseKey.OpenSubKey(other.CurrentName, False)
                 If other.LastWriteTime <> subKey.LastWriteTime Then
                     other.EvaluateIsEqualNonCapturedRoots(subKey, callback, state)
                 End If
@@ -534,7 +534,7 @@ Namespace RenroNor.Registry
                     ' Any exception while checking one child is swallowed and only that child is
                     ' skipped. The remaining children are still checked.
                     Try
-                        childSubKey = baseKey.OpenSubKey(childOther.CurrentName, False, True)
+                        childSubKey = baseKey.OpenSubKey(childOther.CurrentName, False)
                         ' A changed child is re-captured in full and compared pairwise with the
                         ' snapshot. An unchanged one is searched deeper for changed descendants.
                         If childOther.LastWriteTime <> childSubKey.LastWriteTime Then
@@ -703,7 +703,7 @@ Namespace RenroNor.Registry
                             ' lock that CopyResources takes on the memento during the comparison.
                             ReadLock()
                             Try
-                                subKey = RegistryDatabase.OpenBaseKey(Me.BaseKey).OpenSubKey(sn, False, True)
+                                subKey = RegistryDatabase.OpenBaseKey(Me.BaseKey).OpenSubKey(sn, False)
                                 Dim other As New ComparableRegistryKey
                                 other.CaptureRegistry(subKey)
                                 Keys.InsertTail(New DoubleLink(Keys, other))
