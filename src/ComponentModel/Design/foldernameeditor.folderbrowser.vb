@@ -20,7 +20,7 @@ Namespace RenroNor.ComponentModel.Design
             End Function
 
             <DllImport("shell32.dll")>
-            Private Shared Function SHGetMalloc(<Out> <MarshalAs(UnmanagedType.LPArray)> ppMalloc As IMalloc()) As Integer
+            Private Shared Function SHGetMalloc(<Out> ByRef ppMalloc As IMalloc) As Integer
             End Function
 
             <DllImport("shell32.dll")>
@@ -36,11 +36,10 @@ Namespace RenroNor.ComponentModel.Design
             End Function
 
             Private Shared Function GetSHMalloc() As IMalloc
-                ' SHGetMalloc fills the first element of this one-element array with the shell
-                ' allocator.
-                Dim pma As IMalloc() = New IMalloc(0) {}
+                ' SHGetMalloc hands out the shell allocator through its out parameter.
+                Dim pma As IMalloc = Nothing
                 SHGetMalloc(pma)
-                Return pma(0)
+                Return pma
             End Function 'GetSHMalloc
 
             Public Sub New()
