@@ -180,7 +180,7 @@ Namespace RenroNor.Reflection
             Dim member As MemberInfo
             For Each member In memberList
                 If String.Compare(member.Name, memberName, _
-                                  True, Globalization.CultureInfo.InvariantCulture) = 0 Then
+                                  True, System.Globalization.CultureInfo.InvariantCulture) = 0 Then
 
                     Return True
                 End If
@@ -261,8 +261,9 @@ Namespace RenroNor.Reflection
             Dim method As MethodInfo
 
             For Each method In methods
-                If Not CType(method, MemberInfo).IsDefined(GetType(MethodDescriptorAttribute), True) Then
+                If CType(method, MemberInfo).IsDefined(GetType(MethodDescriptorAttribute), True) Then
                     discoverCount += 1
+                    Me.Initialize(method)
                 End If
             Next method
 

@@ -62,16 +62,15 @@ Namespace RenroNor.Windows.Forms
             Dim worker As New Thread(begin)
             ' The apartment must be set before Start is called.
             worker.ApartmentState = ApartmentState.STA ''(required by some UI local apps)
-            ' The worker starts once the form is shown, so its closing Invoke always finds the
-            ' window handle. ShowDialog blocks until the worker closes the form or the user
-            ' closes it first; m_finished tells the two cases apart.
-            Dim start As EventHandler = Sub(sender, e) If Visible Then worker.Start()
-            AddHandler VisibleChanged, start
+            ' The worker starts before ShowDialog, which blocks until the worker closes the form
+            ' or the user closes it first; m_finished tells the two cases apart. The window handle
+            ' is made first, so the worker's closing Invoke always finds it.
+            If Not IsHandleCreated Then CreateHandle()
+            worker.Start()
 
             '' Display this form dialog that will be closed after final state of the complete 
             '' proceed operation.
             ShowDialog(owner)
-            RemoveHandler VisibleChanged, start
 
             '' When method proceed has been finished check the operation 
             '' state and whether any exceptions was thrown.
@@ -111,8 +110,9 @@ Namespace RenroNor.Windows.Forms
                 '' Raise "flag" to denote that worker thread is complete.
                 m_finished = True
                 '' Close the form by generating a Close() call (the Close() call must toss 
-                '' back into the user-intreractive thread).
-                Invoke(New MethodInvoker(AddressOf Close))
+                '' back into the user-intreractive thread). An aborted worker leaves it, as the
+                '' form was closed first.
+                If (Thread.CurrentThread.ThreadState And ThreadState.AbortRequested) = 0 Then Invoke(New MethodInvoker(AddressOf Close))
             End Try
         End Sub
 
