@@ -222,4 +222,21 @@ Public Class BrowserDialogTests
             Assert.Equal("Inner", hive.Nodes(0).Nodes(0).Text)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ExpandItemTogglesTheSelectedKey()
+        Dim dialog As New RegistryBrowserDialog()
+        driver.Run(Function() dialog.ShowDialog(),
+                   AddressOf Opened,
+                   Function()
+                       Dim alpha As TreeNode = Node(Tree & "\Alpha")
+                       TreeView.SelectedNode = alpha
+                       Click(0)
+                       Assert.True(alpha.IsExpanded)
+                       Assert.Equal("Inner", alpha.Nodes(0).Text)
+                       Click(0)
+                       Assert.False(alpha.IsExpanded)
+                       Return Press("btnCancel")
+                   End Function)
+    End Sub
 End Class

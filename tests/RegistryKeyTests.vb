@@ -192,4 +192,16 @@ Public Class RegistryKeyTests
             Assert.True(remote.QueryOnKeyExist("Software\RenroNorTests\Core"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WatcherReportsAChangeBelowTheKey()
+        Dim changed As New Threading.ManualResetEvent(False)
+        Dim watcher = RegistryWatcher.Initialize(root, RegistryNotifyChangeFilters.LastSet, True)
+        AddHandler watcher.RegistryChanged, Sub(sender, e) changed.Set()
+        watcher.WaitForChanged()
+        root.CreateSubKey("A").Close()
+        Assert.False(changed.WaitOne(200))
+        root.OpenSubKey("A", True).SetValue("V", 1)
+        Assert.True(changed.WaitOne(5000))
+    End Sub
 End Class
