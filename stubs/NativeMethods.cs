@@ -209,6 +209,12 @@ namespace RenroNor.Runtime.InteropServices
 			return ERROR_SUCCESS;
 		}
 
+		private static int Open(nint hKey, out Key key)
+		{
+			bool created;
+			return Walk(hKey, null, false, out key, out created);
+		}
+
 		private static nint NewHandle(Key key)
 		{
 			long handle = nextHandle += 4;
@@ -297,8 +303,7 @@ namespace RenroNor.Runtime.InteropServices
 			lock (sync)
 			{
 				Key key;
-				bool created;
-				int error = Walk(hKey, null, false, out key, out created);
+				int error = Open(hKey, out key);
 				Value value = error == ERROR_SUCCESS ? key.Find(valueName) : null;
 				if (value == null)
 				{
@@ -312,53 +317,40 @@ namespace RenroNor.Runtime.InteropServices
 
 		internal static int RegEnumKeyEx(nint hKey, int index, StringBuilder name, ref int cchName, int[] reserved, StringBuilder lpClass, int[] cchClass, int[] lastWriteTime)
 		{
-			lock (sync)
-			{
-				Key key;
-				bool created;
-				int error = Walk(hKey, null, false, out key, out created);
-				if (error != ERROR_SUCCESS)
-				{
-					return error;
-				}
-				if (index >= key.Children.Count)
-				{
-					return ERROR_NO_MORE_ITEMS;
-				}
-				return CopyName(key.Children[index].Name, name, ref cchName);
-			}
+			return EnumName(hKey, index, false, name, ref cchName);
 		}
 
 		internal static int RegEnumValue(nint hKey, int index, StringBuilder name, ref int cchName, IntPtr reserved, int[] type, byte[] data, int[] cbData)
 		{
+			return EnumName(hKey, index, true, name, ref cchName);
+		}
+
+		/// <summary>The name of the subkey or value at index, into name.</summary>
+		private static int EnumName(nint hKey, int index, bool values, StringBuilder name, ref int cchName)
+		{
 			lock (sync)
 			{
 				Key key;
-				bool created;
-				int error = Walk(hKey, null, false, out key, out created);
+				int error = Open(hKey, out key);
 				if (error != ERROR_SUCCESS)
 				{
 					return error;
 				}
-				if (index >= key.Values.Count)
+				if (index >= (values ? key.Values.Count : key.Children.Count))
 				{
 					return ERROR_NO_MORE_ITEMS;
 				}
-				return CopyName(key.Values[index].Name, name, ref cchName);
-			}
-		}
-
-		private static int CopyName(string source, StringBuilder name, ref int cchName)
-		{
-			if (source.Length >= cchName)
-			{
+				string source = values ? key.Values[index].Name : key.Children[index].Name;
+				if (source.Length >= cchName)
+				{
+					cchName = source.Length;
+					return ERROR_MORE_DATA;
+				}
+				name.Length = 0;
+				name.Append(source);
 				cchName = source.Length;
-				return ERROR_MORE_DATA;
+				return ERROR_SUCCESS;
 			}
-			name.Length = 0;
-			name.Append(source);
-			cchName = source.Length;
-			return ERROR_SUCCESS;
 		}
 
 		private static int QueryValue(nint hKey, string valueName, out int type, out byte[] data)
@@ -366,8 +358,7 @@ namespace RenroNor.Runtime.InteropServices
 			type = 0;
 			data = null;
 			Key key;
-			bool created;
-			int error = Walk(hKey, null, false, out key, out created);
+			int error = Open(hKey, out key);
 			Value value = error == ERROR_SUCCESS ? key.Find(valueName) : null;
 			if (value == null)
 			{
@@ -422,8 +413,7 @@ namespace RenroNor.Runtime.InteropServices
 			lock (sync)
 			{
 				Key key;
-				bool created;
-				int error = Walk(hKey, null, false, out key, out created);
+				int error = Open(hKey, out key);
 				if (error != ERROR_SUCCESS)
 				{
 					return error;
@@ -467,8 +457,7 @@ namespace RenroNor.Runtime.InteropServices
 			lock (sync)
 			{
 				Key key;
-				bool created;
-				int error = Walk(hKey, null, false, out key, out created);
+				int error = Open(hKey, out key);
 				subKeys = error == ERROR_SUCCESS ? key.Children.Count : 0;
 				values = error == ERROR_SUCCESS ? key.Values.Count : 0;
 				long time = error == ERROR_SUCCESS ? key.LastWrite : 0;
@@ -542,8 +531,7 @@ namespace RenroNor.Runtime.InteropServices
 			lock (sync)
 			{
 				Key key;
-				bool created;
-				int error = Walk(hKey, null, false, out key, out created);
+				int error = Open(hKey, out key);
 				if (error == ERROR_SUCCESS)
 				{
 					watches.Add(new Watch { Key = key, SubTree = watchSubtree, Filter = notifyFilter, Event = hEvent });
