@@ -353,59 +353,56 @@ namespace RenroNor.Runtime.InteropServices
 			}
 		}
 
-		private static int QueryValue(nint hKey, string valueName, out int type, out byte[] data)
+		/// <summary>The stored type and bytes of a value, and their count (0 when it is missing).</summary>
+		private static int QueryValue(nint hKey, string valueName, out int type, out byte[] data, out int cbData)
 		{
-			type = 0;
-			data = null;
-			Key key;
-			int error = Open(hKey, out key);
-			Value value = error == ERROR_SUCCESS ? key.Find(valueName) : null;
-			if (value == null)
+			lock (sync)
 			{
-				return error == ERROR_SUCCESS ? ERROR_FILE_NOT_FOUND : error;
+				type = cbData = 0;
+				data = null;
+				Key key;
+				int error = Open(hKey, out key);
+				Value value = error == ERROR_SUCCESS ? key.Find(valueName) : null;
+				if (value == null)
+				{
+					return error == ERROR_SUCCESS ? ERROR_FILE_NOT_FOUND : error;
+				}
+				type = value.Type;
+				data = value.Data;
+				cbData = data.Length;
+				return ERROR_SUCCESS;
 			}
-			type = value.Type;
-			data = value.Data;
-			return ERROR_SUCCESS;
 		}
 
 		internal static int RegQueryValueEx(nint hKey, string valueName, int[] reserved, out int type, byte[] data, out int cbData)
 		{
-			lock (sync)
+			byte[] stored;
+			int error = QueryValue(hKey, valueName, out type, out stored, out cbData);
+			if (error != ERROR_SUCCESS || data == null)
 			{
-				byte[] stored;
-				int error = QueryValue(hKey, valueName, out type, out stored);
-				cbData = stored == null ? 0 : stored.Length;
-				if (error != ERROR_SUCCESS || data == null)
-				{
-					return error;
-				}
-				if (data.Length < stored.Length)
-				{
-					return ERROR_MORE_DATA;
-				}
-				Buffer.BlockCopy(stored, 0, data, 0, stored.Length);
-				return ERROR_SUCCESS;
+				return error;
 			}
+			if (data.Length < stored.Length)
+			{
+				return ERROR_MORE_DATA;
+			}
+			Buffer.BlockCopy(stored, 0, data, 0, stored.Length);
+			return ERROR_SUCCESS;
 		}
 
 		internal static int RegQueryValueEx(nint hKey, string valueName, int[] reserved, out int type, StringBuilder data, out int cbData)
 		{
-			lock (sync)
+			byte[] stored;
+			int error = QueryValue(hKey, valueName, out type, out stored, out cbData);
+			if (error != ERROR_SUCCESS || data == null)
 			{
-				byte[] stored;
-				int error = QueryValue(hKey, valueName, out type, out stored);
-				cbData = stored == null ? 0 : stored.Length;
-				if (error != ERROR_SUCCESS || data == null)
-				{
-					return error;
-				}
-				string text = Encoding.Unicode.GetString(stored);
-				int end = text.IndexOf('\0');
-				data.Length = 0;
-				data.Append(end < 0 ? text : text.Substring(0, end));
-				return ERROR_SUCCESS;
+				return error;
 			}
+			string text = Encoding.Unicode.GetString(stored);
+			int end = text.IndexOf('\0');
+			data.Length = 0;
+			data.Append(end < 0 ? text : text.Substring(0, end));
+			return ERROR_SUCCESS;
 		}
 
 		private static int SetValue(nint hKey, string valueName, int type, byte[] data)
@@ -492,14 +489,11 @@ namespace RenroNor.Runtime.InteropServices
 				int size = 0;
 				for (int i = 0; i < count; i++)
 				{
-					int type;
-					int error = QueryValue(hKey, valueList[i].ve_valuename, out type, out data[i]);
+					int error = QueryValue(hKey, valueList[i].ve_valuename, out valueList[i].ve_type, out data[i], out valueList[i].ve_valuelen);
 					if (error != ERROR_SUCCESS)
 					{
 						return error;
 					}
-					valueList[i].ve_type = type;
-					valueList[i].ve_valuelen = data[i].Length;
 					size += data[i].Length;
 				}
 				if (valueBuffer == null || valueBuffer.Length < size)
