@@ -24,10 +24,20 @@ Public Class MachineBrowserTests
         End Using
     End Sub
 
+    ''' <summary>A property grid shown first makes Mono load a library of its own with a HeapAlloc
+    ''' in it; the shell stand-in must still reach its own.</summary>
     <Fact>
-    Public Sub SelectedMachineEditorReturnsAMachine()
+    Public Sub SelectedMachineEditorReturnsAMachineAfterAPropertyGrid()
+        Using form As New Form(), grid As New PropertyGrid()
+            grid.SelectedObject = form
+            form.Controls.Add(grid)
+            form.Show()
+            Application.DoEvents()
+        End Using
         Dim editor = CType(TypeDescriptor.GetProperties(GetType(MachineBrowserDialog))("SelectedMachine").GetEditor(GetType(UITypeEditor)), UITypeEditor)
         Assert.Equal(UITypeEditorEditStyle.Modal, editor.GetEditStyle(Nothing))
-        Assert.Equal(Environment.MachineName, CStr(editor.EditValue(Nothing, Nothing, "old")), StringComparer.OrdinalIgnoreCase)
+        For i As Integer = 1 To 2
+            Assert.Equal(Environment.MachineName, CStr(editor.EditValue(Nothing, Nothing, "old")), StringComparer.OrdinalIgnoreCase)
+        Next
     End Sub
 End Class
