@@ -61,6 +61,16 @@ Public Class RegistryKeyTests
     End Sub
 
     <Fact>
+    Public Sub SetValueTakesAByteArrayAsItIsForEveryType()
+        For Each kind In New RegistryValueType() {RegistryValueType.DwordBigEndian, RegistryValueType.Link, RegistryValueType.ExpandedString}
+            root.SetValue("Raw", New Byte() {0, 0, 0, 7}, kind)
+            Dim entry = root.QueryMultipleValues().Single()
+            Assert.Equal(New Byte() {0, 0, 0, 7}, entry.RawValue)
+            Assert.Equal(kind, entry.Type)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CountsAndNamesValuesAndSubKeys()
         root.CreateSubKey("X").Close()
         root.CreateSubKey("Y").Close()
@@ -152,6 +162,52 @@ Public Class RegistryKeyTests
     End Sub
 
     <Fact>
+    Public Sub CopyRenameKeyAndRenameValueKeepEachValuesType()
+        Using source = root.CreateSubKey("From")
+            source.SetValue("Home", "%HOME%\x", RegistryValueType.ExpandedString)
+            source.SetValue("Big", BitConverter.GetBytes(42L), RegistryValueType.Qword)
+            source.CreateSubKey("Inner").SetValue("Home", "%HOME%\x", RegistryValueType.ExpandedString)
+            source.RenameValue("Home", "Home2")
+            source.RenameValue("Big", "Big2")
+            Using target = root.CreateSubKey("To")
+                source.CopyTo(target)
+            End Using
+            source.RenameKey("Software\RenroNorTests\Core\Renamed")
+        End Using
+        For Each name In New String() {"To", "Renamed", "Renamed\Inner"}
+            Using copied = root.OpenSubKey(name)
+                For Each entry In copied.QueryMultipleValues()
+                    Assert.Equal(If(entry.Name.StartsWith("Home"), RegistryValueType.ExpandedString, RegistryValueType.Qword), entry.Type)
+                    Assert.Equal(If(entry.Name.StartsWith("Home"), CObj("%HOME%\x"), BitConverter.GetBytes(42L)), entry.Data)
+                Next
+            End Using
+        Next
+    End Sub
+
+    Private Shared Function Paths(ByVal key As RenroNor.Registry.RegistryKey) As List(Of String)
+        Dim found As New List(Of String)
+        For Each path As String In key
+            found.Add(path)
+        Next
+        Return found
+    End Function
+
+    <Fact>
+    Public Sub EnumeratesEveryPathBelowTheKeyRelativeToIt()
+        root.CreateSubKey("A").Close()
+        root.CreateSubKey("B\C\D").Close()
+        Assert.Equal(New String() {"A", "B", "B\C", "B\C\D"}, Paths(root))
+        Using users = RegistryDatabase.Users
+            users.CreateSubKey("My Key\Child\Grand").Close()
+            Try
+                Assert.Contains("My Key\Child\Grand", Paths(users))
+            Finally
+                users.DeleteSubKeyTree("My Key")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExportsToRegTextAndXml()
         Fill(root.CreateSubKey("Inner"))
         Dim text = Path.Combine(folder, "out.reg")
@@ -162,6 +218,8 @@ Public Class RegistryKeyTests
         Assert.Contains("""Text""=""hello""", lines)
         Assert.Contains("""Number""=dword:0000002a", lines)
         Assert.Contains("""Bytes""=hex:01,02,ff", lines)
+        Assert.Contains(lines, Function(line) line.StartsWith("""Path""=hex(2):25,00,48,00"))
+        Assert.Contains(lines, Function(line) line.StartsWith("""Big""=hex(b):"))
         Assert.Throws(Of ArgumentException)(Sub() root.ToBinary(text))
         Assert.Throws(Of ArgumentException)(Sub() root.ToBinary(Path.Combine(folder, "out.xml")))
 

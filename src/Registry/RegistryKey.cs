@@ -938,7 +938,12 @@ namespace RenroNor.Registry
 					}
 				}
 
-				switch (type)
+				// A byte[] is written as it is under every type.
+				if (bytesOfVariant != null)
+				{
+					Win32ErrorCode = SetValue(valueName, bytesOfVariant, type);
+				}
+				else switch (type)
 				{
 					case 6: // REG_LINK
 					case NativeMethods.REG_EXPAND_SZ:
@@ -956,8 +961,8 @@ namespace RenroNor.Registry
 						Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, 5, Words, 4);
 						break;
 					}
-					// These types take raw bytes only, so data must have been a byte[]. An int
-					// reaching here leaves bytesOfVariant null.
+					// These types take raw bytes only. An int reaching here leaves bytesOfVariant
+					// null.
 					case 8: // REG_RESOURCE_LIST
 					case 9: // REG_FULL_RESOURCE_DESCRIPTOR
 					case 10: // REG_RESOURCE_REQUIREMENTS_LIST
@@ -2345,7 +2350,7 @@ namespace RenroNor.Registry
 						lpData = this.QueryMultipleValues();
 						foreach (ValueEntry valueEntry in lpData)
 						{
-							registryKey.SetValue(valueEntry.Name, valueEntry.Data);
+							registryKey.SetValue(valueEntry.Name, valueEntry.Data, valueEntry.Type);
 						}
 						registryKey.Flush();
 					}
@@ -2373,7 +2378,7 @@ namespace RenroNor.Registry
 							lpData = hKey.QueryMultipleValues();
 							foreach (ValueEntry valueEntry in lpData)
 							{
-								hDest.SetValue(valueEntry.Name, valueEntry.Data);
+								hDest.SetValue(valueEntry.Name, valueEntry.Data, valueEntry.Type);
 							}
 						}
 						catch (Exception exn)
@@ -2446,7 +2451,7 @@ namespace RenroNor.Registry
 						lpData = this.QueryMultipleValues();
 						foreach (ValueEntry valueEntry in lpData)
 						{
-							registryKey.SetValue(valueEntry.Name, valueEntry.Data);
+							registryKey.SetValue(valueEntry.Name, valueEntry.Data, valueEntry.Type);
 						}
 						registryKey.Flush();
 					}
@@ -2470,7 +2475,7 @@ namespace RenroNor.Registry
 							lpData = hKey.QueryMultipleValues();
 							foreach (ValueEntry valueEntry in lpData)
 							{
-								hDest.SetValue(valueEntry.Name, valueEntry.Data);
+								hDest.SetValue(valueEntry.Name, valueEntry.Data, valueEntry.Type);
 							}
 						}
 						finally
@@ -2600,8 +2605,7 @@ namespace RenroNor.Registry
 						}
 					}
 				}
-				int type;
-				object data = opened.QueryValueInternal(oldName, out type);
+				ValueEntry data = Array.Find(opened.QueryMultipleValues(), entry => string.Compare(entry.Name, oldName, true, CultureInfo.InvariantCulture) == 0);
 				if (data == null)
 				{
 					throw new System.InvalidOperationException("The specified value has no valid reference in the registry database.");
@@ -2610,12 +2614,12 @@ namespace RenroNor.Registry
 				{
 					// The new name is written before the old one is removed. If either step fails,
 					// the old value is written back before the exception is rethrown.
-					opened.SetValue(newName, data);
+					opened.SetValue(newName, data.Data, data.Type);
 					opened.DeleteValue(oldName);
 				}
 				catch
 				{
-					opened.SetValue(oldName, data);
+					opened.SetValue(oldName, data.Data, data.Type);
 					throw;
 				}
 			}
@@ -2660,7 +2664,7 @@ namespace RenroNor.Registry
 						foreach (ValueEntry valueEntrry in values)
 						{
 							StringBuilder sb = new StringBuilder();
-							RegistryExporter.ToText(valueEntrry.Name, valueEntrry.Data, ref sb);
+							RegistryExporter.ToText(valueEntrry.Name, valueEntrry, ref sb);
 							swOfFile.WriteLine(sb.ToString());
 						}
 					}
@@ -3083,11 +3087,13 @@ namespace RenroNor.Registry
 					return false;
 				}
 				RegistryKey registryKey	= null;
-				if (this.registryKey.QueryOnKeyExist(this.stack.Pop() as string, out registryKey, this.access) == true && registryKey != null)
+				string path				= this.stack.Pop() as string;
+				if (this.registryKey.QueryOnKeyExist(path, out registryKey, this.access) == true && registryKey != null)
 				{
 					try
 					{
-						this.parent			= registryKey.ShortName;
+						// The popped path is already relative to the enumerated key.
+						this.parent			= path;
 						if (registryKey.SubKeyCount > 0)
 						{
 							string[] names	= registryKey.QuerySubKeyNames();
@@ -3096,12 +3102,8 @@ namespace RenroNor.Registry
 							for (int index	= unchecked(names.Length - 1); index >= 0; index--)
 							{
 								// Child paths are stored relative to the enumerated key. At the
-								// top level the bare name is used. Deeper down, the enumerated
-								// key's ShortName prefix is removed from parent before the name is
-								// appended.
-								string current	= parent == this.registryKey.ShortName ? names[index] :
-									parent == string.Empty ? names[index] : 
-										parent.Replace(this.registryKey.ShortName != string.Empty ? this.registryKey.ShortName + @"\" : " ", string.Empty) + @"\" + names[index];
+								// top level the bare name is used.
+								string current	= parent == string.Empty ? names[index] : parent + @"\" + names[index];
 								this.stack.Push(current);
 							}
 							// A second query supplies the names to yield. The stack entries only
