@@ -64,16 +64,28 @@ Public Class SnapshotTests
 
     <Fact>
     Public Sub MergesItsBytesIntoTheSameTree()
+        Using key = user.OpenSubKey(Tree & "\Source", True)
+            key.SetValue("Größe", "groß")
+            key.CreateSubKey("Äpfel").Close()
+        End Using
         Dim snapshot As New SerializableRegistryKey()
         snapshot.CaptureRegistry(RegistryHive.CurrentUser, Tree & "\Source")
         Dim copy As New SerializableRegistryKey()
         copy.Merge(snapshot)
         Assert.Equal(snapshot.ToArray(), copy.ToArray())
         Assert.Equal(snapshot.ToString(), copy.ToString())
+        copy.WriteToRegistry(RegistryHive.CurrentUser, Tree & "\Target")
+        Using target = user.OpenSubKey(Tree & "\Target")
+            Assert.Equal("groß", target.QueryStringValue("Größe"))
+            Assert.Contains("Äpfel", target.QuerySubKeyNames())
+        End Using
     End Sub
 
     <Fact>
     Public Sub WritesTheTreeBackUnderAnotherPath()
+        Using key = user.OpenSubKey(Tree & "\Source\B", True)
+            key.SetValue("Big", New Byte() {0, 0, 0, 7}, RegistryValueType.DwordBigEndian)
+        End Using
         Dim snapshot As New SerializableRegistryKey()
         snapshot.CaptureRegistry(RegistryHive.CurrentUser, Tree & "\Source")
         snapshot.WriteToRegistry(RegistryHive.CurrentUser, Tree & "\Target")
@@ -88,6 +100,7 @@ Public Class SnapshotTests
         End Using
         Using child = user.OpenSubKey(Tree & "\Target\B")
             Assert.Equal(New Byte() {1, 2}, child.QueryBinaryValue("Bytes"))
+            Assert.Equal(New Byte() {0, 0, 0, 7}, child.QueryMultipleValues().Single(Function(v) v.Name = "Big").RawValue)
         End Using
     End Sub
 
@@ -156,6 +169,11 @@ Public Class SnapshotTests
         Assert.Equal("<key name=""" & Tree & "\Source""><value name=""Text"">hello</value><value name=""Path"">%TEMP%</value>" &
                      "<key name=""" & Tree & "\Source\A""><value name=""Number"">42</value><value name=""Lines"">System.String[]</value></key>" &
                      "<key name=""" & Tree & "\Source\B""><value name=""Bytes"">System.Byte[]</value></key></key>", output.ToString())
+        Dim merged As New XmlSerializableRegistryKey()
+        merged.Merge(snapshot)
+        Dim again As New StringBuilder()
+        merged.WriteOutRegistry(New XmlSequence(again))
+        Assert.Equal(output.ToString(), again.ToString())
 
         Dim hive As New XmlSerializableRegistryKey()
         Using key = RegistryDatabase.CurrentConfig

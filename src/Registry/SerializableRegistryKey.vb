@@ -335,8 +335,9 @@ Namespace RenroNor.Registry
         Public Overloads Function ToArray() As Byte()
             Dim buffer As BigEndianWriter
 
-            ' 4096 is only the starting capacity; the stream grows as needed.
-            buffer = New BigEndianWriter(New System.IO.MemoryStream(4096))
+            ' 4096 is only the starting capacity; the stream grows as needed. The encoding is the
+            ' one BigEndianReader reads with in Merge.
+            buffer = New BigEndianWriter(New System.IO.MemoryStream(4096), New System.Text.UTF8Encoding)
 
             'Reserve 8 bytes at the beginning because we are going to store here
             'the lenght of the buffer.
@@ -424,12 +425,11 @@ Namespace RenroNor.Registry
             Next
 
             count = reader.ReadInt32
-            ' Children are always created as the base SerializableRegistryKey, whatever the type
-            ' of the parent.
+            ' Children are created of the parent's type, as captured ones are.
             key.Keys = New SerializableRegistryKey(count - 1) {}
 
             For i As Integer = 0 To count - 1
-                key.Keys(i) = New SerializableRegistryKey
+                key.Keys(i) = key.CreateInstance(Nothing)
                 ' The parent's handlers are shared before the child is read.
                 key.Keys(i).PropagateEventHandlerList(key.Events)
                 ReadFromBuffer(key.Keys(i), reader, length)
