@@ -73,6 +73,62 @@ Public Class ComparisonTests
     End Sub
 
     <Fact>
+    Public Sub ReportsChangesOnTheCapturedKeyAndSeveralAtOnceBelowIt()
+        Using c = key.CreateSubKey("C"), g = c.CreateSubKey("G"), gg = g.CreateSubKey("GG")
+            c.SetValue("V", "one")
+            g.SetValue("gv", 10)
+            gg.SetValue("ggv", "deep")
+        End Using
+        Dim snapshot As New ComparableRegistryKey()
+        snapshot.CaptureRegistry(RegistryHive.CurrentUser, Watched)
+
+        AssertDisparity(Evaluate(snapshot, Sub() key.SetValue("A", "t2")), RegistryDisparityState.ValueChanged, "1", "t2")
+        Dim deep = Evaluate(snapshot, Sub()
+                                          key.OpenSubKey("C\G", True).SetValue("gv", 11)
+                                          key.OpenSubKey("C\G\GG", True).SetValue("ggv", "deeper")
+                                      End Sub)
+        Assert.Equal(New String() {Watched & "\C\G", Watched & "\C\G\GG"}, deep.Select(Function(d) d.KeyName).ToArray())
+        Dim both = Evaluate(snapshot, Sub()
+                                          Using c = key.OpenSubKey("C", True)
+                                              c.SetValue("V", "uno")
+                                              c.SetValue("D", 4)
+                                          End Using
+                                      End Sub)
+        Assert.Equal(New RegistryDisparityState() {RegistryDisparityState.ValueChanged, RegistryDisparityState.NewName}, both.Select(Function(d) d.State).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FollowsAKeyThatIsDeletedAndCreatedAgainOrRenamed()
+        Dim snapshot As New ComparableRegistryKey()
+        snapshot.CaptureRegistry(RegistryHive.CurrentUser, Tree)
+
+        AssertDisparity(Evaluate(snapshot, Sub() key.DeleteSubKey("Old")), RegistryDisparityState.ValueDeparted, "Old", Nothing)
+        Assert.Equal(2, Evaluate(snapshot, Sub() key.CreateSubKey("Old").SetValue("ov", 6)).Count)
+        Assert.Single(Evaluate(snapshot, Sub() key.OpenSubKey("Old", True).SetValue("ov", 7)))
+        AssertDisparity(Evaluate(snapshot, Sub() key.OpenSubKey("Old", True).RenameKey(Watched & "\Renamed")), RegistryDisparityState.ValueRenamed, "Old", "Renamed")
+        Assert.False(snapshot.Contains(RegistryHive.CurrentUser, Watched & "\Old"))
+        Assert.Single(Evaluate(snapshot, Sub() key.OpenSubKey("Renamed", True).SetValue("ov", 8)))
+        Assert.True(snapshot.Remove(RegistryHive.CurrentUser, Tree & "\Other"))
+        Assert.Single(Evaluate(snapshot, Sub() user.DeleteSubKey(Tree & "\Other")))
+    End Sub
+
+    <Fact>
+    Public Sub ACursorInsertsAndRemovesInTheListOfItsKey()
+        Dim snapshot As New ComparableRegistryKey()
+        snapshot.CaptureRegistry(RegistryHive.CurrentUser, Tree)
+        user.CreateSubKey(Tree & "\Extra").Close()
+        Dim extra As New ComparableRegistryKey()
+        extra.CaptureRegistry(RegistryHive.CurrentUser, Tree & "\Extra")
+
+        snapshot.FindPosition(RegistryHive.CurrentUser, Watched & "\Old").InsertAfter(extra)
+        Dim watchedKey = snapshot.Find(RegistryHive.CurrentUser, Watched)
+        Assert.Equal(2, watchedKey.Count)
+        snapshot.FindPosition(RegistryHive.CurrentUser, Tree & "\Extra").Remove()
+        Assert.Equal(2, snapshot.Count)
+        Assert.Equal(1, watchedKey.Count)
+    End Sub
+
+    <Fact>
     Public Sub FindsPositionsAndRemovesChildKeys()
         Dim snapshot As New ComparableRegistryKey()
         snapshot.CaptureRegistry(RegistryHive.CurrentUser, Tree)

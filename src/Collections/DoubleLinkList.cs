@@ -16,7 +16,7 @@ namespace RenroNor.Collections
 	[Serializable]
 	public class DoubleLink
 	{
-		private readonly DoubleLinkList list;
+		internal DoubleLinkList list;
 		private readonly object value;
 		internal DoubleLink previous;
 		internal DoubleLink next;
@@ -136,6 +136,8 @@ namespace RenroNor.Collections
 			link.next = next;
 			if (previous == null) { head = link; } else { previous.next = link; }
 			if (next == null) { tail = link; } else { next.previous = link; }
+			// A link belongs to the list it is linked into, whichever list it was made with.
+			link.list = this;
 			link.linked = true;
 			count++;
 		}

@@ -473,16 +473,16 @@ Namespace RenroNor.Registry
         ''' <param name="state"> Specifies the callback parameter. </param>
         Public Overridable Sub EvaluateIsEquals(ByVal callback As RegistryChangedStateCallback, ByVal state As Object)
             Dim baseKey As RegistryKey = Nothing
+            Dim ownKey As RegistryKey = Nothing
 
             Try
                 ' This always opens the hive on the local machine. The machine name used at
                 ' capture time is not stored in the snapshot.
                 baseKey = RegistryDatabase.OpenBaseKey(Me.BaseKey)
 
-                ' finding missing keys and values 
-                If Me.CurrentName = String.Empty Then
-                    Me.EvaluateIsEqualNonCapturedRoots(baseKey, callback, state)
-                End If
+                ' finding missing keys and values of the captured key itself
+                ownKey = baseKey.OpenSubKey(Me.CurrentName, False)
+                Me.EvaluateIsEqualNonCapturedRoots(ownKey, callback, state)
 
                 Dim etr As IEnumerator = Me.GetEnumerator
                 Do While etr.MoveNext
@@ -490,6 +490,7 @@ Namespace RenroNor.Registry
                 Loop
 
             Finally
+                If ownKey IsNot Nothing Then ownKey.Close()
                 If baseKey IsNot Nothing Then baseKey.Close()
             End Try
         End Sub
@@ -570,21 +571,19 @@ Namespace RenroNor.Registry
             End If
         End Sub
         Private Sub EvaluateIsEqualCapturedChilds(ByVal other As ComparableRegistryKey, ByVal callback As RegistryChangedStateCallback, ByVal state As Object)
+            ' The children are taken before CompareExchange replaces them with other's.
+            Dim thisKeys As DoubleLinkList = Me.Keys
             CompareExchange(other, callback, state)
 
-            ' Children are paired by position, so descendants are compared only when both lists
-            ' have the same length.
-            If Me.Keys.Count <> other.Keys.Count Then Exit Sub
+            ' Children are paired by name; one that other does not hold has been reported above.
+            Dim thisEnum As IEnumerator = thisKeys.GetEnumerator
 
-            Dim thisEnum As IEnumerator = Me.Keys.GetEnumerator
-            Dim otherEnum As IEnumerator = other.Keys.GetEnumerator
-
-            Do While thisEnum.MoveNext AndAlso otherEnum.MoveNext
+            Do While thisEnum.MoveNext
 
                 Dim thisKey As ComparableRegistryKey = DirectCast(thisEnum.Current, ComparableRegistryKey)
-                Dim otherKey As ComparableRegistryKey = DirectCast(otherEnum.Current, ComparableRegistryKey)
+                Dim otherKey As ComparableRegistryKey = other.Find(thisKey.BaseKey, thisKey.CurrentName)
 
-                thisKey.EvaluateIsEqualCapturedChilds(otherKey, callback, state)
+                If otherKey IsNot Nothing Then thisKey.EvaluateIsEqualCapturedChilds(otherKey, callback, state)
             Loop
         End Sub
 
@@ -614,22 +613,16 @@ Namespace RenroNor.Registry
                 Exit Sub
             End If
 
-            ' Values are paired by index, so this pass runs only when both collections have the
-            ' same count; added or removed values are left to CompareNames. Example: old {A=1,
-            ' B=2}, new {A=1, B=3} reports ValueChanged for B, with the old entry first.
-            If entries1.Count <> entries2.Count Then
-                Exit Sub
-            End If
-
+            ' Values are paired by name; added, removed or renamed values are left to
+            ' CompareNames. Example: old {A=1, B=2}, new {A=1, B=3} reports ValueChanged for B,
+            ' with the old entry first.
             Dim index As Integer
 
             For index = 0 To entries1.Count - 1
                 Dim entry1 As ValueEntry = entries1(index)
-                Dim entry2 As ValueEntry = entries2(index)
+                Dim entry2 As ValueEntry = entries2(entry1.Name)
 
-                ' A pair with different names at the same index is skipped here, because renames
-                ' are reported by CompareNames.
-                If entry1.Name = entry2.Name Then
+                If entry2 IsNot Nothing Then
                     If Not ArrayHelper.ArraysEqual(entry1.RawValue, entry2.RawValue) Then
                         callback.Invoke(New RegistryDisparity(lastWriteTime, Me.BaseKey, Me.CurrentName, RegistryDisparityState.ValueChanged, entry1, entry2), state)
                     End If
@@ -668,7 +661,7 @@ Namespace RenroNor.Registry
                             If(control = 0, RegistryDisparityState.NameDeparted, RegistryDisparityState.ValueDeparted), If(control <> 0, CObj(names1(index)), Me.ValueEntries(names1(index))), Nothing), state)
                         ' A removed subkey is compared against an empty key with the same path, so
                         ' every value and subkey under it is reported as departed, recursively.
-                        ' Afterwards the child holds that empty state but stays in Keys.
+                        ' Afterwards the child leaves Keys.
                         If control = -1 Then
                             Dim names As DoubleLinkListEnumerator = Me.Keys.GetEnumerator
                             Dim nameToLooking As String = RegistryPathBuilder.Combine(Me.CurrentName, names1(index))
@@ -678,10 +671,12 @@ Namespace RenroNor.Registry
                                 If currentKey.CurrentName = nameToLooking Then
                                     Exit Do
                                 End If
+                                currentKey = Nothing
                             Loop
                             If Not currentKey Is Nothing Then
                                 Dim memento As ComparableRegistryKey = DeeperChangeCallbackBooster.InitializeFrom(currentKey)
                                 currentKey.EvaluateIsEqualCapturedChilds(memento, callback, state)
+                                names.Remove()
                             End If
                         End If
                     End If
@@ -756,6 +751,13 @@ Namespace RenroNor.Registry
                         End If
 
                         callback.Invoke(New RegistryDisparity(lastWriteTime, Me.BaseKey, Me.CurrentName, If(control = 0, RegistryDisparityState.NameRenamed, RegistryDisparityState.ValueRenamed), names1(index2), names2(index)), state)
+                        ' A renamed subkey's child is replaced by a capture under its new name.
+                        If control = -1 Then
+                            Me.Remove(Me.BaseKey, RegistryPathBuilder.Combine(Me.CurrentName, names1(index2)))
+                            Using subKey As RegistryKey = RegistryDatabase.OpenBaseKey(Me.BaseKey).OpenSubKey(RegistryPathBuilder.Combine(Me.CurrentName, names2(index)), False)
+                                Keys.InsertTail(New DoubleLink(Keys, New ComparableRegistryKey(subKey)))
+                            End Using
+                        End If
                     End If
                 Next
             End If
