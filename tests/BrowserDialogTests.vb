@@ -124,6 +124,28 @@ Public Class BrowserDialogTests
     End Sub
 
     <Fact>
+    Public Sub RenameKeepsEveryKeyBelowAddressable()
+        user.CreateSubKey(Tree & "\Alpha\Other").Close()
+        Dim dialog As New RegistryBrowserDialog()
+        driver.Run(Function() dialog.ShowDialog(),
+                   AddressOf Opened,
+                   Function()
+                       Node(Tree & "\Alpha\Other")
+                       TreeView.SelectedNode = Node(Tree & "\Alpha")
+                       Return Click(5)
+                   End Function,
+                   Function() Label("Pommes"),
+                   Function()
+                       TreeView.SelectedNode = Node(Tree & "\Pommes\Other")
+                       Click(4)
+                       Assert.False(user.QueryOnKeyExist(Tree & "\Pommes\Other"))
+                       Assert.Equal(New String() {"Inner"}, Node(Tree & "\Pommes").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
+                       Return Press("btnCancel")
+                   End Function)
+        Assert.Empty(driver.Messages)
+    End Sub
+
+    <Fact>
     Public Sub RenameRefusesAnEmptyOrExistingName()
         Dim dialog As New RegistryBrowserDialog()
         driver.Run(Function() dialog.ShowDialog(),
@@ -147,7 +169,7 @@ Public Class BrowserDialogTests
     <Fact>
     Public Sub CopiesTheKeyNameAndExportsTheKey()
         Dim dialog As New RegistryBrowserDialog()
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".reg")
+        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         driver.Run(Function() dialog.ShowDialog(),
                    AddressOf Opened,
                    Function()
@@ -160,6 +182,7 @@ Public Class BrowserDialogTests
                        Dim save As Form = FormDriver.FindForm("DialogForm")
                        If save Is Nothing Then Return False
                        save.Controls.OfType(Of ComboBox)().First(Function(c) c.Text = "").Text = file
+                       file &= ".reg"
                        save.Controls.OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
                        Return True
                    End Function,
@@ -174,11 +197,13 @@ Public Class BrowserDialogTests
         End Try
     End Sub
 
-    Private Function Find(ByVal text As String) As Func(Of Boolean)
+    Private Function Find(ByVal text As String, Optional ByVal keysOnly As Boolean = False) As Func(Of Boolean)
         Return Function()
                    Dim search As Form = FormDriver.FindForm("RegistryBrowserDialogSearchForm")
                    If search Is Nothing Then Return False
                    FormDriver.FindControl(Of TextBox)(search, "txtInput").Text = text
+                   FormDriver.FindControl(Of CheckBox)(search, "chkValues").Checked = Not keysOnly
+                   FormDriver.FindControl(Of CheckBox)(search, "chkData").Checked = Not keysOnly
                    FormDriver.FindControl(Of Button)(search, "btnFind").PerformClick()
                    Return True
                End Function
@@ -198,12 +223,34 @@ Public Class BrowserDialogTests
                        If TreeView.SelectedNode.Text <> "Inner" Then Return False
                        Assert.Equal(Tree & "\Alpha\Inner", CType(TreeView.SelectedNode, RegistryTreeNode).SubKeyPath)
                        Assert.True(TreeView.SelectedNode.Parent.IsExpanded)
+                       TreeView.SelectedNode = Node(Tree & "\Alpha")
                        Return Click(2)
                    End Function,
-                   Find("Nowhere"),
+                   Find("blue", True),
                    Function() driver.Messages.Count > 0,
                    Function() Press("btnCancel"))
         Assert.Equal(New String() {"Registry Editor"}, driver.Messages.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SearcherStartsAgainFromItsOwnEvents()
+        user.OpenSubKey(Tree & "\Beta", True).SetValue("Color", "blue")
+        Dim searcher As New RegistrySearcher() With {.MultipleSearch = True, .Filter = SearchFilters.Data, .Pattern = New System.Text.RegularExpressions.Regex("blue"),
+                                                     .StartupNode = New RenroNor.Registry.Design.SelectionNode(".", RegistryHive.CurrentUser, Tree)}
+        Dim events As New List(Of String)
+        Dim done As New Threading.ManualResetEvent(False)
+        AddHandler searcher.Matched, Sub(sender, e)
+                                         events.Add(e.SubKeyName)
+                                         searcher.EnableRaisingEvents = True
+                                     End Sub
+        AddHandler searcher.Completed, Sub(sender, e)
+                                           events.Add("completed")
+                                           If events.Count < 6 Then searcher.EnableRaisingEvents = True Else done.Set()
+                                       End Sub
+        searcher.EnableRaisingEvents = True
+        Assert.True(done.WaitOne(5000))
+        Dim once = New String() {Tree & "\Alpha\Inner", Tree & "\Beta", "completed"}
+        Assert.Equal(once.Concat(once), events)
     End Sub
 
     <Fact>

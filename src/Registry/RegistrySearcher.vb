@@ -213,6 +213,8 @@ Namespace RenroNor.Registry
         End Function
 
         Private Sub Raise(ByVal handler As [Delegate], ByVal e As EventArgs)
+            ' The worker raises only its last event: from here on a new search may start.
+            m_worker = Nothing
             If handler Is Nothing Then Return
             If m_synchronizingObject IsNot Nothing AndAlso m_synchronizingObject.InvokeRequired Then
                 m_synchronizingObject.Invoke(handler, New Object() {Me, e})

@@ -257,7 +257,7 @@ Partial Class RegistryDialogBase
         '
         'saveFileDialog1
         '
-        Me.saveFileDialog1.DefaultExt = "*.reg"
+        Me.saveFileDialog1.DefaultExt = "reg"
         Me.saveFileDialog1.Filter = "Registration Files (*.reg)|*.reg|All Files (*.*)|*.*"
         Me.saveFileDialog1.FilterIndex = 2
         Me.saveFileDialog1.RestoreDirectory = True

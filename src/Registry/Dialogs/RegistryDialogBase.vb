@@ -253,15 +253,18 @@ Public Class RegistryDialogBase
                 subKey.Flush()
 
                 ' Rename descendant subkeys paths if exist.
-                Dim child As RegistryTreeNode = DirectCast(node.FirstNode, RegistryTreeNode)
+                Dim pending As New Queue(node.Nodes)
 
-                While child IsNot Nothing
+                While pending.Count > 0
+                    Dim child As RegistryTreeNode = DirectCast(pending.Dequeue(), RegistryTreeNode)
                     ' Rewrites the old key path prefix in descendant nodes so they keep addressing
                     ' the renamed key.
                     Dim path As String = child.SubKeyPath.Replace(node.SubKeyPath, subKey.ShortName)
                     child.SetSubKeyPathInternal(path)
 
-                    child = TryCast(child.FirstNode, RegistryTreeNode)
+                    For Each grandChild As TreeNode In child.Nodes
+                        pending.Enqueue(grandChild)
+                    Next
                 End While
 
                 ' Save the new subkey's path.
