@@ -95,6 +95,7 @@ Public Class ComparisonTests
                                           End Using
                                       End Sub)
         Assert.Equal(New RegistryDisparityState() {RegistryDisparityState.ValueChanged, RegistryDisparityState.NewName}, both.Select(Function(d) d.State).ToArray())
+        Assert.Empty(Evaluate(snapshot, Sub() user.DeleteSubKeyTree(Watched)))
     End Sub
 
     <Fact>

@@ -480,9 +480,9 @@ Namespace RenroNor.Registry
                 ' capture time is not stored in the snapshot.
                 baseKey = RegistryDatabase.OpenBaseKey(Me.BaseKey)
 
-                ' finding missing keys and values of the captured key itself
+                ' finding missing keys and values of the captured key itself, unless it is gone
                 ownKey = baseKey.OpenSubKey(Me.CurrentName, False)
-                Me.EvaluateIsEqualNonCapturedRoots(ownKey, callback, state)
+                If ownKey IsNot Nothing Then Me.EvaluateIsEqualNonCapturedRoots(ownKey, callback, state)
 
                 Dim etr As IEnumerator = Me.GetEnumerator
                 Do While etr.MoveNext
@@ -754,7 +754,7 @@ Namespace RenroNor.Registry
                         ' A renamed subkey's child is replaced by a capture under its new name.
                         If control = -1 Then
                             Me.Remove(Me.BaseKey, RegistryPathBuilder.Combine(Me.CurrentName, names1(index2)))
-                            Using subKey As RegistryKey = RegistryDatabase.OpenBaseKey(Me.BaseKey).OpenSubKey(RegistryPathBuilder.Combine(Me.CurrentName, names2(index)), False)
+                            Using hive As RegistryKey = RegistryDatabase.OpenBaseKey(Me.BaseKey), subKey As RegistryKey = hive.OpenSubKey(RegistryPathBuilder.Combine(Me.CurrentName, names2(index)), False)
                                 Keys.InsertTail(New DoubleLink(Keys, New ComparableRegistryKey(subKey)))
                             End Using
                         End If
