@@ -58,6 +58,10 @@ Public Class RegistryKeyTests
         Assert.Equal(42, entries(2).Data)
         Assert.Equal(New String() {"one", "two"}, entries(3).Data)
         Assert.Equal(RegistryValueType.Qword, entries(5).Type)
+
+        root.SetValue("Swapped", 7, RegistryValueType.DwordBigEndian)
+        Assert.Equal(New Byte() {0, 0, 0, 7}, root.QueryRawValue("Swapped", type))
+        Assert.Equal(7, root.QueryDwordValue("Swapped"))
     End Sub
 
     <Fact>
@@ -107,6 +111,11 @@ Public Class RegistryKeyTests
         Assert.Equal(0, root.SubKeyCount)
         Assert.Throws(Of IOException)(Sub() root.DeleteSubKey("Tree"))
         Assert.Throws(Of ArgumentException)(Sub() root.DeleteValue("V"))
+        Using gone = root.CreateSubKey("Gone")
+            gone.SetValue("V", 1)
+            root.DeleteSubKeyTree("Gone")
+            Assert.Throws(Of Win32Exception)(Sub() gone.DeleteValue("V"))
+        End Using
     End Sub
 
     <Fact>
@@ -238,6 +247,8 @@ Public Class RegistryKeyTests
         Assert.Throws(Of IOException)(Sub() root.QueryStringValue("Missing"))
         Assert.Throws(Of ArgumentException)(Sub() root.CreateSubKey(New String("k"c, 255)))
         Assert.Throws(Of ArgumentException)(Sub() root.SetValue(New String("v"c, 255), 1))
+        Assert.Throws(Of ArgumentException)(Sub() root.SetValue("Long", 5L))
+        Assert.False(root.QueryOnValueExist("Long"))
         Using readOnlyKey = RegistryDatabase.CurrentUser.OpenSubKey("Software\RenroNorTests\Core")
             Assert.Throws(Of UnauthorizedAccessException)(Sub() readOnlyKey.SetValue("V", 1))
         End Using

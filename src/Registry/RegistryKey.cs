@@ -955,19 +955,21 @@ namespace RenroNor.Registry
 					}
 					case 5: // REG_DWORD_BIG_ENDIAN
 					{
-						int[] Words = new int[] { DWORD };
-						// The int is passed in machine byte order under type 5. No byte swap is
-						// done here.
+						// Type 5 stores the most significant byte first.
+						int[] Words = new int[] { System.Net.IPAddress.HostToNetworkOrder(DWORD) };
 						Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, 5, Words, 4);
 						break;
 					}
-					// These types take raw bytes only. An int reaching here leaves bytesOfVariant
-					// null.
+					// These types take raw bytes only, so an int reaching here is refused.
 					case 8: // REG_RESOURCE_LIST
 					case 9: // REG_FULL_RESOURCE_DESCRIPTOR
 					case 10: // REG_RESOURCE_REQUIREMENTS_LIST
 					case 11: // REG_QWORD
 					{
+						if (bytesOfVariant == null)
+						{
+							throw new ArgumentException("Bad data type.", "data");
+						}
 						Win32ErrorCode = SetValue(valueName, bytesOfVariant, type);
 						break;
 					}
@@ -1094,7 +1096,7 @@ namespace RenroNor.Registry
 					}
 					if (specialCase == true)
 					{
-						strb.Append("0");
+						strb.Append("\0");
 						string sz = strb.ToString();
 						// The single-byte path passes szSize as is, because it already counts
 						// bytes.
@@ -1138,6 +1140,10 @@ namespace RenroNor.Registry
 					// The byte count is length times 2 with no terminator included.
 					Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, NativeMethods.REG_SZ, _data, (_data.Length * 2));
 				}
+			}
+			else
+			{
+				throw new ArgumentException("Bad data type.", "data");
 			}
 			if (Win32ErrorCode != 0)
 			{
@@ -1433,9 +1439,14 @@ namespace RenroNor.Registry
 					//
 					if (Win32ErrorCode == NativeMethods.ERROR_NO_MORE_ITEMS) // 259 (0x103)
 					{
-						// The key is deleted only after enumeration reports no children left. Its
-						// own result is not checked, and the Deleted event fires either way.
-						NativeMethods.RegDeleteKey(hKey, subKeyName);
+						// The key is deleted only after enumeration reports no children left. A
+						// failed delete throws, and the Deleted event fires only on success.
+						Win32ErrorCode = NativeMethods.RegDeleteKey(hKey, subKeyName);
+						if (Win32ErrorCode != 0)
+						{
+							NativeMethods.RegCloseKey(hkResult);
+							EvaluateWin32Error(Win32ErrorCode, null);
+						}
 						if (this.removal != null)
 						{
 							RegistryEventArgs removalArgs = new RegistryEventArgs(subKeyName);
@@ -1501,14 +1512,17 @@ namespace RenroNor.Registry
 				regPerms.Demand();
 			}
 			int Win32ErrorCode = NativeMethods.RegDeleteValue(this.hKey, valueName);
-			// Only ERROR_FILE_NOT_FOUND is handled. Any other error code from RegDeleteValue is
-			// not reported.
+			// A missing value throws only with throwOnMissingValue; any other error always throws.
 			if (Win32ErrorCode == NativeMethods.ERROR_FILE_NOT_FOUND)
 			{
 				if (throwOnMissingValue)
 				{
 					throw new ArgumentException(string.Format("The specified value {0} is not a valid reference to a value in the registry database.", valueName), "valueName");
 				}
+			}
+			else if (Win32ErrorCode != 0)
+			{
+				EvaluateWin32Error(Win32ErrorCode, null);
 			}
 		}
 		
@@ -1965,12 +1979,14 @@ namespace RenroNor.Registry
 				}
 				else
 				{
-					// Above the cap, the array already sized to the value count is returned with
-					// its entries unfilled.
-					return result;
+					throw new System.Security.SecurityException("The length of buffer necessary to allocate memory exceeds allowed value.");
 				}
 			}
-			if (Err == 0)
+			if (Err != 0)
+			{
+				EvaluateWin32Error(Err, null);
+			}
+			else
 			{
 				for (int i = 0; i < cch; i = i + 1)
 				{
@@ -2269,12 +2285,11 @@ namespace RenroNor.Registry
 			{
 				throw new System.InvalidOperationException("Cannot parse value that does not match method's return type.");
 			}
-			// Type 5 data comes back as raw bytes, and BitConverter reads them in machine byte
-			// order.
+			// Type 5 data comes back as raw bytes, most significant byte first.
 			if (type == 5) // REG_DWORD_BIG_ENDIAN
 			{
 				byte[] num = data as byte[];
-				result = BitConverter.ToInt32(num, 0);
+				result = System.Net.IPAddress.NetworkToHostOrder(BitConverter.ToInt32(num, 0));
 			}
 			else
 			{
@@ -2370,6 +2385,11 @@ namespace RenroNor.Registry
 							}
 							else
 							{
+								// The key the check opened is read-only, so it is closed and opened again for writing.
+								if (hDest != null)
+								{
+									hDest.Close();
+								}
 								hDest = registryKey.OpenSubKey(currentName, true, 0xF003F);
 							}
 							// Source subkeys are opened from the root by their full path, so
@@ -2469,6 +2489,11 @@ namespace RenroNor.Registry
 							}
 							else
 							{
+								// The key the check opened is read-only, so it is closed and opened again for writing.
+								if (hDest != null)
+								{
+									hDest.Close();
+								}
 								hDest = registryKey.OpenSubKey(currentName, true, 0xF003F);
 							}
 							hKey = hOpenedKey.OpenSubKey(keys1.Current);
@@ -2988,18 +3013,17 @@ namespace RenroNor.Registry
 			{
 				tmpPtr = (nint)dwValue;
 				Marshal.StructureToPtr(TP, tmpPtr, false);
-			}
-			{
+				// bytes stays pinned until the token call below has read it.
 				NativeLuid LUID	= new NativeLuid();
 				int numOfOffset	= 0;
 				for (; numOfOffset < privileges.Length; numOfOffset++)
 				{
 					int size	= Marshal.SizeOf(typeof(NativeLuidAndAttributes));
 					byte[] buffer2 = new byte[size];
-					fixed (byte* dwValue = &(buffer2[0]))
+					fixed (byte* entryValue = &(buffer2[0]))
 					{
 						NativeMethods.LookupPrivilegeValue(null, privileges[numOfOffset], LUID);
-						Marshal.StructureToPtr(new NativeLuidAndAttributes() { Luid = LUID, Attributes = enable ? NativeMethods.SE_PRIVILEGE_ENABLED : 0 }, (nint)dwValue, false);
+						Marshal.StructureToPtr(new NativeLuidAndAttributes() { Luid = LUID, Attributes = enable ? NativeMethods.SE_PRIVILEGE_ENABLED : 0 }, (nint)entryValue, false);
 						// Each entry is marshalled into its own buffer and then copied into place.
 						// numOfAdded tracks the write offset.
 						System.Array.Copy(buffer2, 0, bytes, numOfAdded, buffer2.Length);

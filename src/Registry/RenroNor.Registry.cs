@@ -44,7 +44,7 @@ namespace RenroNor.Registry {
   /// search filter and match type are selected.</remarks>
   [Serializable, Flags]
   public enum SearchFilters {
-    /// <summary>No matches returned.</summary>
+    /// <summary>Return key name matches.</summary>
     Key = 1,
     /// <summary>Return value name matches.</summary>
     Value = 2,
