@@ -62,6 +62,9 @@ Public Class RegistryKeyTests
         root.SetValue("Swapped", 7, RegistryValueType.DwordBigEndian)
         Assert.Equal(New Byte() {0, 0, 0, 7}, root.QueryRawValue("Swapped", type))
         Assert.Equal(7, root.QueryDwordValue("Swapped"))
+        Dim large = Enumerable.Range(0, 20000).Select(Function(i) CByte(i Mod 251 + 1)).ToArray()
+        root.SetValue("Large", large)
+        Assert.Equal(large, root.QueryMultipleValues().Single(Function(e) e.Name = "Large").Data)
     End Sub
 
     <Fact>

@@ -1993,9 +1993,10 @@ namespace RenroNor.Registry
 					byte[] sz = new byte[Values[i].ve_valuelen];
 					if (Values[i].ve_valuelen > 0)
 					{
-						// Each value's data is copied out of lpValueBuf through its pointer.
-						// Zero-length values keep an empty array.
-						MemoryMarshaler.CopyFromPtr(Values[i].ve_valueptr, sz, 0, 0, Values[i].ve_valuelen);
+						// Each value's data is copied whole out of lpValueBuf through its pointer
+						// (MemoryMarshaler's copies stop at MaxBufferSize). Zero-length values keep
+						// an empty array.
+						Marshal.Copy(Values[i].ve_valueptr, sz, 0, Values[i].ve_valuelen);
 					}
 					result[i] = new ValueEntry(Values[i].ve_valuename, sz, (RegistryValueType)Values[i].ve_type);
 				}
