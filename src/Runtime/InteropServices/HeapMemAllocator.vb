@@ -159,10 +159,12 @@ Namespace RenroNor.Runtime.InteropServices
     End Sub ' Dispose
 
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
-      If disposing AndAlso m_lpMem <> IntPtr.Zero Then
+      ' Released on both paths, so a finalized instance does not leak its block; the free takes
+      ' the shared process heap's own lock.
+      If m_lpMem <> IntPtr.Zero Then
         UnLock()
         SecureZeroMemory()
-        HeapFree(Heap, HEAP_NO_SERIALIZE, m_lpMem)
+        HeapFree(Heap, 0, m_lpMem)
         m_lpMem = IntPtr.Zero
       End If
     End Sub

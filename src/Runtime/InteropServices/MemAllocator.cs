@@ -201,15 +201,15 @@ namespace RenroNor.Runtime.InteropServices
 		/// <param name="disposing">If true, called from user, otherwise called from the garbage collector.</param>
 		protected virtual void Dispose(bool disposing)
 		{
-			if(disposing && lpMem != IntPtr.Zero)
+			// The block is released on both paths, so a finalized instance does not leak it.
+			if(lpMem != IntPtr.Zero)
 			{
 				// The process heap is unlocked before freeing, because a lock taken through Lock
 				// would otherwise still be held across HeapFree.
 				UnLock();
 				SecureZeroMemory();
-				// HEAP_NO_SERIALIZE skips the heap's own locking for this call, so callers must
-				// not free from several threads at once.
-				HeapFree(hHeap, HEAP_NO_SERIALIZE, lpMem);
+				// The process heap is shared, so the free takes the heap's own lock.
+				HeapFree(hHeap, 0, lpMem);
 				lpMem = IntPtr.Zero;
 			}
 		}

@@ -58,21 +58,20 @@ namespace RenroNor.Runtime.InteropServices
 			// The && chain short-circuits. HeapSize runs, and memSize is set, only when withSize
 			// is true and HeapValidate accepts the block on the process heap. In every other case
 			// memSize keeps its default of 0, and the pointer is adopted as it is in the else
-			// branch.
+			// branch. sized is true when HeapSize reported the block's size.
 			int size = 0;
 			// First of all, we have to determine whether the pointer hold an
 			// allocated memory block and we were able to determine a size of
 			// allocated block of memory.
 			this.sized = withSize && 
 									 MemoryMarshaler.HeapValidate(MemoryMarshaler.hHeap, MemoryMarshaler.HEAP_NO_SERIALIZE, ptr) && 
-									 ((this.memSize = size = MemoryMarshaler.HeapSize(MemoryMarshaler.hHeap, MemoryMarshaler.HEAP_NO_SERIALIZE, ptr)) == -1);
+									 ((this.memSize = size = MemoryMarshaler.HeapSize(MemoryMarshaler.hHeap, MemoryMarshaler.HEAP_NO_SERIALIZE, ptr)) != -1);
 
-			// This is true only when a validated block reported -1 from HeapSize, so past this
-			// check sized is false. A positive memSize leads to a fresh HEAP_ZERO_MEMORY block of
-			// the same size with at most BUFFER_SIZE bytes copied in, and MaxBufferSize can lower
-			// that cap. For a 20000-byte block, 16384 bytes are copied and the last 3616 stay
-			// zero, while cbLength records all 20000 for zeroing. That branch never frees ptr.
-			if (this.sized)
+			// size is -1 only when a validated block reported -1 from HeapSize. A positive
+			// memSize leads to a fresh HEAP_ZERO_MEMORY block of the same size with the whole
+			// block copied in, and cbLength records its size for zeroing. That branch never frees
+			// ptr.
+			if (size == -1)
 				throw new InvalidOperationException("Cannot determine a size of allocated block of memory.");
 
 			// For begin, we can handle a case when we receive a pointer to
@@ -90,9 +89,8 @@ namespace RenroNor.Runtime.InteropServices
 				this.lpMem = MemoryMarshaler.HeapAlloc(MemoryMarshaler.hHeap,
 					MemoryMarshaler.HEAP_ZERO_MEMORY, memSize);
 
-				// Copy first part from ptr, size of BUFFER_SIZE is maximum, for ex.
-				// Future copy operations we will do with CopyTo and CopyFrom calls.
-				MemoryMarshaler.CopyMemory(lpMem, ptr, Math.Min(memSize, MemoryMarshaler.BUFFER_SIZE));
+				// Copy the whole block from ptr.
+				MemoryMarshaler.MoveMemory(lpMem, ptr, memSize);
 			}
 			else
 			{
@@ -157,7 +155,7 @@ namespace RenroNor.Runtime.InteropServices
 		/// </summary>
 		/// <param name="structs">The array of objects to convert to unmanaged memory as a structure.</param>
 		/// <param name="type">The structure type.</param>
-		/// <returns>Returns the pointer to converted structure.</returns>
+		/// <returns>Returns the pointer to converted structure, a block of the process heap that the caller frees.</returns>
 		public static unsafe IntPtr StructureArrayToPtr(object[] structs, Type type)
 		{
 			if (structs == null)
@@ -191,7 +189,9 @@ namespace RenroNor.Runtime.InteropServices
 
 			// Convert a byte array into unmanaged memory pointer.
 			//
-			fixed (byte* pointer = &buf[0]) { return (IntPtr)pointer; }
+			IntPtr block = MemoryMarshaler.HeapAlloc(MemoryMarshaler.hHeap, MemoryMarshaler.HEAP_ZERO_MEMORY, buf.Length);
+			Marshal.Copy(buf, 0, block, buf.Length);
+			return block;
 		}
 
 		/// <summary>
@@ -481,13 +481,13 @@ namespace RenroNor.Runtime.InteropServices
 		/// <param name="length">Length of string in bytes</param>
 		public static string PtrToStringUniInternal(ref IntPtr ptr, int offset, int length)
 		{
-			// length counts bytes. A length of 1 makes an empty array that CopyFromPtr rejects,
-			// and 0 fails with OverflowException on the negative array size. The copy is also
-			// capped at MaxBufferSize.
-			byte[] dest = new byte[length - 1]; // required due '\0'
+			// length counts bytes, the two of the '\0' included. A length of 2 makes an empty
+			// array that CopyFromPtr rejects, and less fails with OverflowException on the
+			// negative array size. The copy is also capped at MaxBufferSize.
+			byte[] dest = new byte[length - 2]; // required due '\0'
 
 			// copy unicode string from unmanaged memory to managed array.
-			MemoryMarshaler.CopyFromPtr(ptr, dest, offset, 0, length - 1);
+			MemoryMarshaler.CopyFromPtr(ptr, dest, offset, 0, length - 2);
 			return Encoding.Unicode.GetString(dest);
 		}
 
@@ -1428,9 +1428,8 @@ namespace RenroNor.Runtime.InteropServices
 			// Checked addition throws OverflowException instead of wrapping. A negative cbLength
 			// moves the position back.
 			address = checked(address + cbLength);
-			// offset receives the new absolute address, not a distance from the start, and Offset
-			// returns it cast to int.
-			this.offset = address;
+			// offset keeps the distance from the start of the block, which Dispose goes back to.
+			this.offset += cbLength;
 
 			// memSize counts the bytes left after the position, and going below zero marks the
 			// block as used up. With memSize 24 and 16-byte structures, the first Advance leaves 8
@@ -1501,7 +1500,7 @@ namespace RenroNor.Runtime.InteropServices
 			get { return this.lpMem; }
 			// Dispose later zeroes and frees whatever pointer is set here, using the cbLength
 			// recorded at construction.
-			set { this.lpMem = value; }
+			set { this.lpMem = value; this.offset = 0; }
 		}
 
 		/// <summary>
@@ -1509,8 +1508,8 @@ namespace RenroNor.Runtime.InteropServices
 		/// </summary>
 		public int Offset
 		{
-			// This returns the absolute address stored by the instance Advance, cast to int, and
-			// it is 0 until Advance runs.
+			// This returns the distance that the instance Advance moved from the start, and it is
+			// 0 until Advance runs.
 			get { return (int)this.offset; }
 		}
 
@@ -1561,11 +1560,13 @@ namespace RenroNor.Runtime.InteropServices
 			{
 				try
 				{
+					// Back to the start of the block that Advance moved away from.
+					this.lpMem = (IntPtr)(this.lpMem.ToInt64() - this.offset);
 					// Zeroing must come before HeapFree, because the block cannot be touched once
 					// it is freed.
 					this.SecureZeroMemory();
-					// HEAP_NO_SERIALIZE makes this call skip the heap's own lock.
-					MemoryMarshaler.HeapFree(MemoryMarshaler.hHeap, MemoryMarshaler.HEAP_NO_SERIALIZE, this.lpMem);
+					// The process heap is shared, so the free takes the heap's own lock.
+					MemoryMarshaler.HeapFree(MemoryMarshaler.hHeap, 0, this.lpMem);
 					// Clearing the handle makes a second Dispose skip both the zeroing and the
 					// free.
 					this.lpMem = IntPtr.Zero;
@@ -1589,7 +1590,8 @@ namespace RenroNor.Runtime.InteropServices
 			{
 				byte* raw = (byte*)this.lpMem;
 				// cbLength itself is consumed as the counter, so after one pass it is 0 and later
-				// calls return at once. Zeroing starts at lpMem, which is the current position.
+				// calls return at once. Zeroing starts at lpMem, which Dispose has moved back to
+				// the start of the block.
 				while (this.cbLength != 0)
 				{
 					*raw++ = zero;

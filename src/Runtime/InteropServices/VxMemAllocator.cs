@@ -153,16 +153,15 @@ namespace RenroNor.Runtime.InteropServices
 		/// <param name="disposing">If true, called from user, otherwise called from the garbage collector.</param>
 		protected virtual void Dispose(bool disposing)
 		{
-			// The native block is zeroed and released only on an explicit Dispose; the finalizer
-			// passes false and leaves ph untouched.
-			if(disposing)
+			// The native block is zeroed and released on an explicit Dispose and by the finalizer.
+			if(this.ph != IntPtr.Zero)
 			{
 				this.SecureZeroMemory();
 
 				//
-				// release VirtualAlloc memory
+				// release VirtualAlloc memory; MEM_RELEASE takes a size of 0
 				//
-				VirtualFree(ph, this.length, MEM_RELEASE);
+				VirtualFree(ph, 0, MEM_RELEASE);
 
 				// Clearing the handle makes a second Dispose or SecureZeroMemory call return early
 				// instead of touching released pages.
@@ -175,19 +174,20 @@ namespace RenroNor.Runtime.InteropServices
 		/// </summary>
 		public unsafe void SecureZeroMemory()
 		{
-			// Returns quietly when the block is unallocated, released, or already zeroed, since
-			// each of those leaves ph or length at zero.
+			// Returns quietly when the block is unallocated or released, since each of those
+			// leaves ph or length at zero.
 			if( this.ph == IntPtr.Zero || this.length == 0 ) { return; }
 			unsafe
 			{
 				byte* bptr = (byte*)this.ph.ToPointer();
-				// Each pass clears one byte and decrements length, so after the loop length is
-				// zero and SizeOf reports 0 from then on.
-				while( this.length != 0 )
+				// Each pass clears one byte and counts down a copy of length, so the block can be
+				// zeroed again and SizeOf keeps its size.
+				int count = this.length;
+				while( count != 0 )
 				{
 					*bptr = zero;
 					++bptr;
-					--this.length;
+					--count;
 				}
 			}
 		}

@@ -114,9 +114,10 @@ Namespace RenroNor.Runtime.InteropServices
     End Sub ' Dispose
 
     Protected Overridable Overloads Sub Dispose( ByVal disposing As Boolean )
-      If disposing Then
+      ' Released by Dispose and by the finalizer; MEM_RELEASE takes a size of 0.
+      If m_ph <> IntPtr.Zero Then
         SecureZeroMemory()
-        VirtualFree( m_ph, m_length, MEM_RELEASE )
+        VirtualFree( m_ph, 0, MEM_RELEASE )
         m_ph = IntPtr.Zero
       End If
     End Sub
@@ -132,12 +133,13 @@ Namespace RenroNor.Runtime.InteropServices
       Try
         ' Zeiger auf den Anfang des Speicherblocks.
         Dim lpMem As IntPtr = m_ph
+        Dim count As Int32 = m_length
 
         ' Speicherblock mit Nullen überschreiben.
-        While m_length <> 0
+        While count <> 0
           System.Runtime.InteropServices.Marshal.WriteByte( lpMem, Zero )   ' Byte belegen/löschen.
           lpMem = New IntPtr( lpMem.ToInt64() + 1 )                         ' Pointer verschieben.
-          m_length -= 1                                                     ' Speicherplatz verringern.
+          count -= 1                                                        ' Speicherplatz verringern.
         End While
       Catch
         ' Ignore!
