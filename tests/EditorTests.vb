@@ -67,7 +67,9 @@ Public Class EditorTests
         Public Function GetService(ByVal serviceType As Type) As Object Implements IServiceProvider.GetService
             Return If(serviceType Is GetType(IWindowsFormsEditorService), Me, Nothing)
         End Function
+        Public Closed As Boolean
         Public Sub CloseDropDown() Implements IWindowsFormsEditorService.CloseDropDown
+            Closed = True
         End Sub
         Public Sub DropDownControl(ByVal control As Control) Implements IWindowsFormsEditorService.DropDownControl
             DropDownAction(control)
@@ -108,8 +110,11 @@ Public Class EditorTests
                                              Dim list = Assert.IsType(Of CheckedListBox)(control)
                                              Assert.True(list.GetItemChecked(list.Items.IndexOf("IgnoreCase")))
                                              list.SetItemChecked(list.Items.IndexOf("Multiline"), True)
+                                             ' A click toggles a flag and leaves the drop-down open for the next.
+                                             GetType(Control).GetMethod("OnClick", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).Invoke(list, New Object() {EventArgs.Empty})
                                          End Sub
                 options.PropertyDescriptor.SetValue(options.Instance, options.Editor.EditValue(options, options, options.PropertyDescriptor.GetValue(options.Instance)))
+                Assert.False(options.Closed)
                 FormDriver.FindControl(Of TextBox)(form, "txtExpression").Text = "a+b"
                 FormDriver.FindControl(Of Button)(form, "btnOkey").PerformClick()
                 Return True

@@ -144,6 +144,9 @@ Public Class HelperTests
         Assert.Throws(Of ArgumentNullException)(Sub() table("greeting", CultureInfo.GetCultureInfo("fr-FR")) = New Text("Salut", english))
         table.Remove("greeting", english)
         Assert.False(table.Contains("greeting", english))
+        Dim seen As New Hashtable()
+        seen(New Text("Hello", english)) = 1
+        Assert.True(seen.ContainsKey(New Text("Hello", english)))
     End Sub
 
     <Fact>
@@ -151,6 +154,7 @@ Public Class HelperTests
         Dim owner As New Worker()
         Using form As New AsyncInvokerForm()
             Assert.Equal(49, form.InvokeAsyncMethod(owner, New Func(Of Object, Object)(AddressOf owner.Square), 7))
+            Assert.Equal("7!", form.InvokeAsyncMethod(owner, New Func(Of Object, Object)(Function(x) CStr(x) & "!"), 7))
         End Using
         Using form As New AsyncInvokerForm()
             Dim thrown = Assert.Throws(Of ApplicationException)(Function() form.InvokeAsyncMethod(owner, New Func(Of Object, Object)(AddressOf owner.Broken), "x"))

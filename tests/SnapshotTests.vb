@@ -64,7 +64,10 @@ Public Class SnapshotTests
 
     <Fact>
     Public Sub MergesItsBytesIntoTheSameTree()
+        ' Written in chunks, one of which ends inside a surrogate pair.
+        Dim longName As String = "a" & String.Concat(Enumerable.Repeat(Char.ConvertFromUtf32(&H1F600), 100))
         Using key = user.OpenSubKey(Tree & "\Source", True)
+            key.SetValue(longName, "smile")
             key.SetValue("Größe", "groß")
             key.CreateSubKey("Äpfel").Close()
         End Using
@@ -77,6 +80,7 @@ Public Class SnapshotTests
         copy.WriteToRegistry(RegistryHive.CurrentUser, Tree & "\Target")
         Using target = user.OpenSubKey(Tree & "\Target")
             Assert.Equal("groß", target.QueryStringValue("Größe"))
+            Assert.Equal("smile", target.QueryStringValue(longName))
             Assert.Contains("Äpfel", target.QuerySubKeyNames())
         End Using
     End Sub

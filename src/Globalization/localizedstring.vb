@@ -49,8 +49,11 @@ Namespace RenroNor.Globalization
             Return False
         End Function
 
+        ''' <summary>
+        ''' Taken from Value, as Equals is.
+        ''' </summary>
         Public Overrides Function GetHashCode() As Integer
-            Return MyBase.GetHashCode
+            Return If(Value Is Nothing, 0, Value.GetHashCode())
         End Function
 
         Public Overrides Function ToString() As String

@@ -212,7 +212,7 @@ Namespace RenroNor.Net
         <CLSCompliant(False)> _
         Overridable Function ReadInt8() As SByte
             FillBuffer(1)
-            Return CType(m_buffer(0), SByte)
+            Return CType((CInt(m_buffer(0)) << 24) >> 24, SByte)
         End Function
 
 
@@ -407,7 +407,10 @@ Namespace RenroNor.Net
                 ' EndOfStreamException.
                 If (toRead = 0) Then Throw New EndOfStreamException()
 
-                '' Decode the characters in the byte array.
+                '' Decode the characters in the byte array; bytes left in the decoder from the
+                '' block before can make more chars than bytes.
+                Dim needed As Int32 = m_decoder.GetCharCount(m_charBytes, 0, toRead)
+                If (needed > m_charBuffer.Length) Then m_charBuffer = New Char(needed - 1) {}
                 Dim numRead As Int32 = m_decoder.GetChars( _
                      m_charBytes, 0, toRead, m_charBuffer, 0)
 

@@ -145,7 +145,7 @@ Namespace RenroNor.Net
 
         <CLSCompliant(False)> _
         Overridable Sub Write(ByVal value As SByte)
-            Me.OutStream.WriteByte(CType(value, Byte))
+            Me.OutStream.WriteByte(CType(value And &HFF, Byte))
         End Sub
 
         ''' <summary>
@@ -184,7 +184,7 @@ Namespace RenroNor.Net
         Overridable Sub Write(ByVal value As Int16)
             Dim originValue As Int16 = _
                  ByteOrderTransform.HostToNetworkOrder(value)
-            m_Buffer = BitConverter.GetBytes(originValue)
+            BitConverter.GetBytes(originValue).CopyTo(m_Buffer, 0)
             Me.OutStream.Write(m_Buffer, 0, 2)
         End Sub
 
@@ -192,13 +192,13 @@ Namespace RenroNor.Net
         Overridable Sub Write(ByVal value As UInt16)
             Dim originValue As Int16 = ByteOrderTransform.HostToNetworkOrder( _
                  BitConverter.ToInt16(BitConverter.GetBytes(value), 0))
-            m_Buffer = BitConverter.GetBytes(originValue)
+            BitConverter.GetBytes(originValue).CopyTo(m_Buffer, 0)
             Me.OutStream.Write(m_Buffer, 0, 2)
         End Sub
 
         Overridable Sub Write(ByVal value As Int32)
             Dim originValue As Int32 = ByteOrderTransform.HostToNetworkOrder(value)
-            m_Buffer = BitConverter.GetBytes(originValue)
+            BitConverter.GetBytes(originValue).CopyTo(m_Buffer, 0)
             Me.OutStream.Write(m_Buffer, 0, 4)
         End Sub
 
@@ -206,14 +206,14 @@ Namespace RenroNor.Net
         Overridable Sub Write(ByVal value As UInt32)
             Dim originValue As Int32 = ByteOrderTransform.HostToNetworkOrder( _
                  BitConverter.ToInt32(BitConverter.GetBytes(value), 0))
-            m_Buffer = BitConverter.GetBytes(originValue)
+            BitConverter.GetBytes(originValue).CopyTo(m_Buffer, 0)
             Me.OutStream.Write(m_Buffer, 0, 4)
         End Sub
 
         Overridable Sub Write(ByVal value As Int64)
             Dim originValue As Int64 = _
                  ByteOrderTransform.HostToNetworkOrder(value)
-            m_Buffer = BitConverter.GetBytes(originValue)
+            BitConverter.GetBytes(originValue).CopyTo(m_Buffer, 0)
             Me.OutStream.Write(m_Buffer, 0, 8)
         End Sub
 
@@ -221,7 +221,7 @@ Namespace RenroNor.Net
         Overridable Sub Write(ByVal value As UInt64)
             Dim originValue As Int64 = _
                  ByteOrderTransform.HostToNetworkOrder(BitConverter.ToInt64(BitConverter.GetBytes(value), 0))
-            m_Buffer = BitConverter.GetBytes(originValue)
+            BitConverter.GetBytes(originValue).CopyTo(m_Buffer, 0)
             Me.OutStream.Write(m_Buffer, 0, 8)
         End Sub
 
@@ -259,6 +259,8 @@ Namespace RenroNor.Net
                 While (remain > 0)
                     toEncode = If((remain > m_MaxChars), _
                          m_MaxChars, remain)
+                    ' A chunk never ends between the two halves of a surrogate pair.
+                    If (toEncode < remain AndAlso Char.IsHighSurrogate(value(offset + toEncode - 1))) Then toEncode -= 1
                     toWrite = m_Encoding.GetBytes( _
                          value, offset, toEncode, m_LargeByteBuffer, 0)
                     Me.OutStream.Write(m_LargeByteBuffer, 0, toWrite)

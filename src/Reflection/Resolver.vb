@@ -59,9 +59,9 @@ Namespace RenroNor.Reflection
 
 			If target IsNot Nothing AndAlso targetType Is Nothing Then targetType = target.GetType()
 
-			' The key is built only from target, type and name, so overloads of one method share
-			' an entry and later calls reuse the MethodInfo cached first.
-			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName)
+			' The key is built from target, type, name and argument types, so each overload gets an
+			' entry of its own.
+			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName & "(" & String.Join(",", Array.ConvertAll(GetTypeArray(parameters), Function(t) t.FullName)) & ")")
 			Dim methodMember As MemberInfo = Nothing
 
 			Try
@@ -138,7 +138,8 @@ Namespace RenroNor.Reflection
 			If memberName = String.Empty Then Throw New ArgumentException("The member name is not specified.", "memberName")
 			If target IsNot Nothing AndAlso targetType Is Nothing Then targetType = target.GetType()
 
-			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName)
+			' Each indexer overload gets an entry of its own, keyed by its index types.
+			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName & "[" & String.Join(",", Array.ConvertAll(GetTypeArray(index), Function(t) t.FullName)) & "]")
 			Dim propertyMember As MemberInfo = Nothing
 
 			Try
@@ -147,7 +148,7 @@ Namespace RenroNor.Reflection
 				If propertyMember IsNot Nothing Then
 					Select Case section
 						Case PropertySection.GetAccessor
-							Return DirectCast(propertyMember, PropertyInfo).GetValue(target, Me.InvokeAttributes, Nothing, index, Nothing)
+							Return DirectCast(propertyMember, PropertyInfo).GetValue(target, Me.InvokeAttributes, Me.Binder, index, Nothing)
 
 						Case PropertySection.SetAccessor
 							DirectCast(propertyMember, PropertyInfo).SetValue(target, value, Me.InvokeAttributes, Me.Binder, index, Nothing)
@@ -285,8 +286,11 @@ Namespace RenroNor.Reflection
 			' Rejected before any lookup, because only the add and remove accessors are resolved.
 			If (section = EventSection.RaiseMethod) Then Throw New NotSupportedException("The search for and invocation of an event raise method is not supported by this call.")
 
+			If target IsNot Nothing AndAlso targetType Is Nothing Then targetType = target.GetType()
+
 			Dim eventMember As EventInfo
-			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName)
+			' The add and remove accessors are cached apart.
+			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName & ":" & section.ToString())
 			Dim reflectionInfo As MemberInfo = Nothing
 
 			Try

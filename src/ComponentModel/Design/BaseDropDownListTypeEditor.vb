@@ -70,19 +70,20 @@ Namespace RenroNor.ComponentModel.Design
                         System.Windows.Forms.Design.IWindowsFormsEditorService)), _
                             System.Windows.Forms.Design.IWindowsFormsEditorService)
 
-                    Dim editorControl As New ListBox
-                    editorControl.BorderStyle = System.Windows.Forms.BorderStyle.None
+                    Using editorControl As New ListBox
+                        editorControl.BorderStyle = System.Windows.Forms.BorderStyle.None
 
-                    AddHandler editorControl.Click, AddressOf Me.OnControlClick
+                        AddHandler editorControl.Click, AddressOf Me.OnControlClick
 
-                    ' Items are added before SelectedItem is set, so value can be matched against
-                    ' them.
-                    Me.PopulateControl(context, provider, editorControl)
-                    editorControl.SelectedItem = value
-                    ' DropDownControl blocks until the drop-down closes. SelectedItem is Nothing
-                    ' when value matched no item and nothing was picked.
-                    Me.m_editorService.DropDownControl(editorControl)
-                    Return editorControl.SelectedItem
+                        ' Items are added before SelectedItem is set, so value can be matched against
+                        ' them.
+                        Me.PopulateControl(context, provider, editorControl)
+                        editorControl.SelectedItem = value
+                        ' DropDownControl blocks until the drop-down closes. SelectedItem is Nothing
+                        ' when value matched no item and nothing was picked.
+                        Me.m_editorService.DropDownControl(editorControl)
+                        Return editorControl.SelectedItem
+                    End Using
                 Finally
                     Me.m_editorService = Nothing
                 End Try

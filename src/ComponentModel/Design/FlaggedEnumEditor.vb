@@ -46,40 +46,39 @@ Namespace RenroNor.ComponentModel.Design
                          System.Windows.Forms.Design.IWindowsFormsEditorService)), _
                             System.Windows.Forms.Design.IWindowsFormsEditorService)
 
-                    Dim editorControl As New CheckedListBox
-                    editorControl.BorderStyle = System.Windows.Forms.BorderStyle.None
+                    Using editorControl As New CheckedListBox
+                        editorControl.BorderStyle = System.Windows.Forms.BorderStyle.None
 
-                    ' Clicking the list also closes the drop-down through OnControlClick.
-                    AddHandler editorControl.Click, AddressOf Me.OnControlClick
+                        ' Clicks only toggle flags, so several can be changed in one drop-down.
+                        editorControl.CheckOnClick = True
+                        editorControl.Sorted = True
 
-                    editorControl.CheckOnClick = True
-                    editorControl.Sorted = True
+                        Dim returnType As System.Type = context.PropertyDescriptor.PropertyType
 
-                    Dim returnType As System.Type = context.PropertyDescriptor.PropertyType
+                        '' Fill in the list box with available enum values and correct flags set.
+                        Dim enumNames() As String = System.Enum.GetNames(returnType)
+                        For Each enumName As String In enumNames
+                            ' A name is checked when all its bits are in value. For value 3, a
+                            ' member worth 2 is checked (3 And 2 = 2), one worth 6 is not, and a
+                            ' zero-valued member is never checked.
+                            Dim member As Int32 = CInt(System.Enum.Parse(returnType, enumName))
+                            Dim isChecked As Boolean = member <> 0 AndAlso (CInt(value) And member) = member
+                            editorControl.Items.Add(enumName, isChecked)
+                        Next
 
-                    '' Fill in the list box with available enum values and correct flags set.
-                    Dim enumNames() As String = System.Enum.GetNames(returnType)
-                    For Each enumName As String In enumNames
-                        ' A name is checked when it shares any bit with value. For value 3, a
-                        ' member worth 2 is checked (3 And 2 = 2), while a zero-valued member is
-                        ' never checked.
-                        Dim isChecked As Boolean = (CInt(value) And CInt(System.Enum.Parse( _
-                            returnType, enumName))) <> 0
-                        editorControl.Items.Add(enumName, isChecked)
-                    Next
+                        ''Show the drop down.
+                        Me.m_editorService.DropDownControl(editorControl)
 
-                    ''Show the drop down.
-                    Me.m_editorService.DropDownControl(editorControl)
+                        '' Get the new flags.
+                        Dim finalValue As Int32 = 0
+                        For Each enumName As String In editorControl.CheckedItems
+                            ' The result is the OR of the checked members, and 0 when none are
+                            ' checked.
+                            finalValue = finalValue Or CInt(System.Enum.Parse(returnType, enumName))
+                        Next
 
-                    '' Get the new flags.
-                    Dim finalValue As Int32 = 0
-                    For Each enumName As String In editorControl.CheckedItems
-                        ' The result is the OR of the checked members, and 0 when none are
-                        ' checked.
-                        finalValue = finalValue Or CInt(System.Enum.Parse(returnType, enumName))
-                    Next
-
-                    Return System.Enum.ToObject(returnType, finalValue)
+                        Return System.Enum.ToObject(returnType, finalValue)
+                    End Using
                 Finally
                     Me.m_editorService = Nothing
                 End Try

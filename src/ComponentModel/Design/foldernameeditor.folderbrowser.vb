@@ -82,7 +82,8 @@ Namespace RenroNor.ComponentModel.Design
 
                 Dim pidlRet As IntPtr = IntPtr.Zero
                 ' Allocated before the Try so that the Finally always frees it.
-                Dim retBuffer As IntPtr = Marshal.AllocHGlobal(MAXPATHLENGTH)
+                ' MAXPATHLENGTH counts characters, of the size the shell calls take.
+                Dim retBuffer As IntPtr = Marshal.AllocHGlobal(MAXPATHLENGTH * Marshal.SystemDefaultCharSize)
                 Dim bi As BrowseInitializer
                 Dim pMalloc As IMalloc
 

@@ -95,7 +95,7 @@ Namespace RenroNor.Windows.Forms
         Private Sub WorkerThreadStart()
             Try
                 Try
-                    m_result = m_method.Method.Invoke(m_owner, m_arguments)
+                    m_result = m_method.DynamicInvoke(m_arguments)
                 Catch thrown As Exception
                     ''We need to obtain the INNER exception if 
                     ''we're getting an TargetInvocationException.

@@ -51,8 +51,8 @@ Namespace RenroNor.Windows.Forms
             ' show browser
             Dim result As System.Windows.Forms.DialogResult = FolderNameEditor.FolderBrowser.ShowDialogInternal(m_browser, hWndOwner)
 
-            ' save output
-            m_selectedMachine = m_browser.ResourcePath
+            ' save output; a cancelled dialog keeps the machine selected before
+            If result = System.Windows.Forms.DialogResult.OK Then m_selectedMachine = m_browser.ResourcePath
 
             ' return whether the user confirmed the selection
             Return (result = System.Windows.Forms.DialogResult.OK)
