@@ -267,6 +267,13 @@ Public Class BrowserDialogTests
             Assert.Equal(New String() {"Alpha", "Beta"}, hive.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
             hive.Expand()
             Assert.Equal("Inner", hive.Nodes(0).Nodes(0).Text)
+
+            ' A machine whose name only starts with this one's is another machine, out of reach here.
+            Dim remote As New TreeNode("elsewhere")
+            remote.Nodes.Add(New RegistryTreeNode("\\" & Environment.MachineName & "2", RegistryHive.CurrentUser, String.Empty, "HKEY_CURRENT_USER"))
+            view.Nodes.Add(remote)
+            remote.Expand()
+            Assert.Equal(0, remote.Nodes(0).Nodes.Count)
         End Using
     End Sub
 

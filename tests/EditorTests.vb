@@ -131,6 +131,7 @@ Public Class EditorTests
         Assert.Equal(RegistryHive.LocalMachine, node.BaseKey)
         Assert.Equal("SOFTWARE\Vendor", node.SubKeyName)
         Assert.Equal("HKEY_LOCAL_MACHINE\SOFTWARE\Vendor", nodeConverter.ConvertToString(node))
+        Assert.Contains(New SelectionNode(RegistryHive.LocalMachine, "SOFTWARE\Vendor"), New HashSet(Of SelectionNode) From {node})
         Assert.Same(SelectionNode.Empty, nodeConverter.ConvertFrom(" "))
         Assert.Throws(Of FormatException)(Function() nodeConverter.ConvertFrom("HKEY_NOWHERE\x"))
         Assert.Equal(node, CType(nodeConverter.ConvertTo(node, GetType(InstanceDescriptor)), InstanceDescriptor).Invoke())

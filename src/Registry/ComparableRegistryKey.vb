@@ -353,7 +353,8 @@ Namespace RenroNor.Registry
         ''' <summary> Serves as a hash function for the current registry key, suitable for use in hashing algorithms and data structures like a hash table. </summary>
         ''' <returns> A hash code for the current registry key. </returns>
         Public Overrides Function GetHashCode() As Integer
-            Return MyBase.GetHashCode
+            ' Taken from the hive and the name, compared as the comparer does.
+            Return BaseKey.GetHashCode() Xor StringComparer.InvariantCultureIgnoreCase.GetHashCode(If(CurrentName, String.Empty))
         End Function
 
         '////////////////////////////////////////////////////////////////////////////////////////////////////

@@ -175,12 +175,11 @@ Namespace RenroNor.Registry
         End Sub
 
         ''' <summary>
-        ''' "." or any name that contains the local machine name, compared case-sensitively, is
-        ''' opened locally. For example "\\" plus the local name counts as local; every other name
-        ''' goes through the remote call.
+        ''' ".", an empty name and the local machine name, with or without "\\" and in any case,
+        ''' are opened locally; every other name goes through the remote call.
         ''' </summary>
         Friend Function OpenBaseKey(ByVal machine As String, ByVal baseKey As RegistryHive) As RegistryKey
-            If machine = "." OrElse machine.IndexOf(Environment.MachineName) >= 0 Then
+            If Not SyntaxValidator.IsRemoteMachine(machine) Then
                 Return RegistryDatabase.OpenBaseKey(baseKey)
 
             Else

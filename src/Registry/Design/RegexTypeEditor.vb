@@ -44,6 +44,7 @@ Namespace RenroNor.Registry.Design
 
                 ' reset editor
                 dialogForm.Close()
+                dialogForm.Dispose()
                 dialogForm = Nothing
             End If
             Return value

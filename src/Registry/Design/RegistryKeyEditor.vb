@@ -40,6 +40,7 @@ Namespace RenroNor.Registry.Design
 
                 ' reset editor
                 dialogForm.Close()
+                dialogForm.Dispose()
                 ' Dropping the form makes the next edit build and size a new dialog.
                 dialogForm = Nothing
             End If

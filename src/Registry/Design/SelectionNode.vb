@@ -87,8 +87,11 @@ Namespace RenroNor.Registry.Design
             info.AddValue("Machine", MachineName, GetType(String))
         End Sub
 
+        ''' <summary>
+        ''' Taken from the machine, hive and subkey, as Equals is.
+        ''' </summary>
         Public Overrides Function GetHashCode() As Integer
-            Return MyBase.GetHashCode()
+            Return If(MachineName, String.Empty).GetHashCode() Xor BaseKey.GetHashCode() Xor If(SubKeyName, String.Empty).GetHashCode()
         End Function
 
         Public Overrides Function Equals(ByVal value As Object) As Boolean

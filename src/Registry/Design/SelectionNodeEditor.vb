@@ -26,6 +26,7 @@ Namespace RenroNor.Registry.Design
             tip.Active = True
             tip.ShowAlways = True
             tip.SetToolTip(dialogForm.registryTree, "On the right mouse click populate the tree context menu.")
+            AddHandler dialogForm.Disposed, Sub() tip.Dispose()
 
             ' remove not relevant menuitems
             dialogForm.HideContextMenuItems(dialogForm.MachineMenu, True, New Integer() {})

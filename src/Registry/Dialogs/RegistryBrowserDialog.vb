@@ -50,6 +50,11 @@ Namespace RenroNor.Registry.Dialogs
             Return result = System.Windows.Forms.DialogResult.OK
         End Function
 
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then Me.m_browser.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
+
         Public Overloads Overrides Sub Reset()
             m_descriptionText = String.Empty
             Me.m_browser.Description = m_descriptionText

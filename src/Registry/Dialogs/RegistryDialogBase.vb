@@ -83,6 +83,9 @@ Public Class RegistryDialogBase
             Me.registryTree.EndUpdate()
 
         Catch
+            ' The tree is drawn again, and the caller learns of the error.
+            Me.registryTree.EndUpdate()
+            Throw
         End Try
     End Sub
 
@@ -274,6 +277,8 @@ Public Class RegistryDialogBase
                 node.EndEdit(False)
 
             Catch ex As Exception
+                ' The node keeps the name the key still has.
+                ea.CancelEdit = True
                 MessageBox.Show(Me, ex.Message)
             Finally
                 CodeAccessPermission.RevertAssert()
@@ -290,8 +295,9 @@ Public Class RegistryDialogBase
             ' The specified key name is empty.
             ea.CancelEdit = True
             MessageBox.Show(Me, String.Format("Cannot rename {0} key. The specified key name is empty. Type another name and try again.", ea.Label), "Error Renaming Key")
-            ' The edit restarts so the user can enter a non-empty name.
+            ' The edit restarts so the user can enter a non-empty name, with LabelEdit kept on.
             node.BeginEdit()
+            Return
         End If
 
         Me.registryTree.LabelEdit = False
