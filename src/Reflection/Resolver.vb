@@ -61,7 +61,7 @@ Namespace RenroNor.Reflection
 
 			' The key is built from target, type, name and argument types, so each overload gets an
 			' entry of its own.
-			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName & "(" & String.Join(",", Array.ConvertAll(GetTypeArray(parameters), Function(t) t.FullName)) & ")")
+			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName, parameters)
 			Dim methodMember As MemberInfo = Nothing
 
 			Try
@@ -139,7 +139,7 @@ Namespace RenroNor.Reflection
 			If target IsNot Nothing AndAlso targetType Is Nothing Then targetType = target.GetType()
 
 			' Each indexer overload gets an entry of its own, keyed by its index types.
-			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName & "[" & String.Join(",", Array.ConvertAll(GetTypeArray(index), Function(t) t.FullName)) & "]")
+			Dim signature As String = Resolver.CreateCacheKey(target, targetType, memberName, index)
 			Dim propertyMember As MemberInfo = Nothing
 
 			Try

@@ -160,6 +160,14 @@ Namespace RenroNor.Reflection
         End Function
 
         ''' <summary>
+        ''' The cache key of one overload of a member: its name followed by the types of the
+        ''' arguments it is called with.
+        ''' </summary>
+        Protected Friend Shared Function CreateCacheKey(ByVal target As Object, ByVal type As Type, ByVal memberName As String, ByVal arguments() As Object) As String
+            Return CreateCacheKey(target, type, memberName & "(" & String.Join(",", Array.ConvertAll(GetTypeArray(arguments), Function(t) t.FullName)) & ")")
+        End Function
+
+        ''' <summary>
         ''' The types of the arguments, Object for a Nothing argument; no types for Nothing.
         ''' </summary>
         Protected Friend Shared Function GetTypeArray(ByVal parameters() As Object) As Type()

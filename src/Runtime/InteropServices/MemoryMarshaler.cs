@@ -1561,7 +1561,7 @@ namespace RenroNor.Runtime.InteropServices
 				try
 				{
 					// Back to the start of the block that Advance moved away from.
-					this.lpMem = (IntPtr)(this.lpMem.ToInt64() - this.offset);
+					this.lpMem = MemoryMarshaler.Advance(this.lpMem, (int)-this.offset);
 					// Zeroing must come before HeapFree, because the block cannot be touched once
 					// it is freed.
 					this.SecureZeroMemory();
