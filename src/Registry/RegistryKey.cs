@@ -50,7 +50,7 @@ namespace RenroNor.Registry
 		/// <summary>
 		/// Default per-value byte limit for queries, used while maxbuffer is zero.
 		/// </summary>
-		internal static long MAX_BUFF = (long)155667944L;
+		internal static long MAX_BUFF = 155667944L;
 
 		internal static nint HKEY_CLASSES_ROOT;
 		internal static nint HKEY_CURRENT_USER;
@@ -242,7 +242,7 @@ namespace RenroNor.Registry
 				System.Security.Permissions.RegistryPermission regPerms =
 					new System.Security.Permissions.RegistryPermission(
 						System.Security.Permissions.RegistryPermissionAccess.Read,
-						((((this.keyName + "\\") + subKeyName) + "\\") + ".")
+						this.keyName + "\\" + subKeyName + "\\."
 					);
 				
 				regPerms.Demand();
@@ -603,7 +603,7 @@ namespace RenroNor.Registry
 			}
 			string[]					values;
 			System.Text.StringBuilder	stringb;
-			int							item, num2;
+			int							item, lastIndex;
 
 			// Only '\\' splits the name. A name containing only '/' passes through as a single
 			// segment and gets a backslash appended and then trimmed.
@@ -626,12 +626,12 @@ namespace RenroNor.Registry
 				}
 			}
 			// Remove the trailing "\\".
-			num2 = stringb.Length - 1;
+			lastIndex = stringb.Length - 1;
 			// stringb holds at least one segment here, because every backslash-only input was
 			// emptied and returned early above.
-			if (stringb[num2] == '\\')
+			if (stringb[lastIndex] == '\\')
 			{
-				stringb.Length = num2;
+				stringb.Length = lastIndex;
 			}
 			return stringb.ToString();
 		}
@@ -731,11 +731,8 @@ namespace RenroNor.Registry
 				this.ValidateHandle(false);
 				int Win32ErrorCode;
 				int subKeyCount = 0;
-				nint ptr = this.hKey;
-				nint ptrZero = IntPtr.Zero;
 				int valueCount;
-				valueCount = 0;
-				Win32ErrorCode = NativeMethods.RegQueryInfoKey(ptr, null, null, ptrZero, out subKeyCount, null, null, out valueCount, null, null, null, null);
+				Win32ErrorCode = NativeMethods.RegQueryInfoKey(this.hKey, null, null, IntPtr.Zero, out subKeyCount, null, null, out valueCount, null, null, null, null);
 				if (Win32ErrorCode != 0)
 				{
 					EvaluateWin32Error(Win32ErrorCode, null);
@@ -872,7 +869,7 @@ namespace RenroNor.Registry
 			int err;
 			int DWORD				= 0;
 			string sz				= string.Empty;
-			byte[] bytesOfVariant	= null;
+			byte[] buffer	= null;
 
 			if (data == null)
 			{
@@ -887,7 +884,7 @@ namespace RenroNor.Registry
 			{
 				// A probe query decides which permission is demanded: Read if the value already
 				// exists, Write if it does not.
-				err = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfVariant, out cbData);
+				err = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out cbData);
 				if (err == 0)
 				{
 					System.Security.Permissions.RegistryPermission p = new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Read, keyName + @"\" + valueName);
@@ -916,9 +913,9 @@ namespace RenroNor.Registry
 			else
 			{
 				Win32ErrorCode = 0;
-				if ((data is byte[]) == true)
+				if (data is byte[])
 				{
-					bytesOfVariant = (byte[])data;
+					buffer = (byte[])data;
 				}
 				else
 				{
@@ -939,9 +936,9 @@ namespace RenroNor.Registry
 				}
 
 				// A byte[] is written as it is under every type.
-				if (bytesOfVariant != null)
+				if (buffer != null)
 				{
-					Win32ErrorCode = SetValue(valueName, bytesOfVariant, type);
+					Win32ErrorCode = SetValue(valueName, buffer, type);
 				}
 				else switch (type)
 				{
@@ -966,11 +963,11 @@ namespace RenroNor.Registry
 					case 10: // REG_RESOURCE_REQUIREMENTS_LIST
 					case 11: // REG_QWORD
 					{
-						if (bytesOfVariant == null)
+						if (buffer == null)
 						{
 							throw new ArgumentException("Bad data type.", "data");
 						}
-						Win32ErrorCode = SetValue(valueName, bytesOfVariant, type);
+						Win32ErrorCode = SetValue(valueName, buffer, type);
 						break;
 					}
 				}
@@ -983,11 +980,7 @@ namespace RenroNor.Registry
 
 		private int SetValue(string valueName, byte[] buffer, int type)
 		{
-			int Win32ErrorCode;
-
-			Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, type, buffer, buffer.Length);
-
-			return Win32ErrorCode;
+			return NativeMethods.RegSetValueEx(hKey, valueName, 0, type, buffer, buffer.Length);
 		}
 
 		public void SetValue(string valueName, object data)
@@ -1006,8 +999,8 @@ namespace RenroNor.Registry
 			this.ValidateHandle(true);
 			if (remotekey == false)
 			{
-				byte[] bytesOfmyVariant = null;
-				Win32ErrorCode = NativeMethods.RegQueryValueEx(hKey, valueName, null, out lpType, bytesOfmyVariant, out cbData);
+				byte[] buffer = null;
+				Win32ErrorCode = NativeMethods.RegQueryValueEx(hKey, valueName, null, out lpType, buffer, out cbData);
 				if (Win32ErrorCode == 0)
 				{
 					System.Security.Permissions.RegistryPermission p = new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Read, keyName + @"\" + valueName);
@@ -1029,18 +1022,18 @@ namespace RenroNor.Registry
 			{
 				if (data is byte[])
 				{
-					byte[] bytesOfmyVariant = (byte[])data;
-					Win32ErrorCode = NativeMethods.RegSetValueEx(this.hKey, valueName, 0, NativeMethods.REG_BINARY, bytesOfmyVariant, bytesOfmyVariant.Length);
+					byte[] buffer = (byte[])data;
+					Win32ErrorCode = NativeMethods.RegSetValueEx(this.hKey, valueName, 0, NativeMethods.REG_BINARY, buffer, buffer.Length);
 				}
 				else if (data is string[])
 				{
 					string[] sa = (string[])data;
 					int j = 0, szSize = 0;
 					byte[] aTmp = null;
-					bool specialCase	= (defaultSysCharSize == 1) ? true : false;
+					bool specialCase	= defaultSysCharSize == 1;
 					int cp				= NativeMethods.GetACP();
 					Encoding code		= Encoding.GetEncoding(cp);
-					if (specialCase == true)
+					if (specialCase)
 					{
 						for (; j < sa.Length; j++)
 						{
@@ -1075,7 +1068,7 @@ namespace RenroNor.Registry
 					System.Text.StringBuilder strb = new StringBuilder(szSize);
 					for (; j < sa.Length; j++)
 					{
-						if (specialCase == true)
+						if (specialCase)
 						{
 							char[] chArray = sa[j].ToCharArray();
 							int lg = chArray.GetLength(0);
@@ -1094,7 +1087,7 @@ namespace RenroNor.Registry
 							strb.Append(sa[j] + "\0");
 						}
 					}
-					if (specialCase == true)
+					if (specialCase)
 					{
 						strb.Append("\0");
 						string sz = strb.ToString();
@@ -1118,27 +1111,26 @@ namespace RenroNor.Registry
 			}
 			else if (data.GetType() == typeof(int))
 			{
-				int __data = (int)data;
-				Win32ErrorCode = NativeMethods.RegSetValueEx(this.hKey, valueName, 0, NativeMethods.REG_DWORD, new int[] { __data }, 4);
+				Win32ErrorCode = NativeMethods.RegSetValueEx(this.hKey, valueName, 0, NativeMethods.REG_DWORD, new int[] { (int)data }, 4);
 			}
 			else if (data is string)
 			{
-				string _data = (string)data;
+				string text = (string)data;
 				if (defaultSysCharSize == 1) // on win9x
 				{
 					int cp				= NativeMethods.GetACP();
 					Encoding code		= Encoding.GetEncoding(cp);
-					byte[] bytesOfmyVariant = code.GetBytes(_data);
+					byte[] buffer = code.GetBytes(text);
 					// aTmp gets one extra byte beyond the encoded text, and that byte stays zero.
-					byte[] aTmp			= new byte[bytesOfmyVariant.Length + 1];
-					System.Array.Copy(bytesOfmyVariant, 0, aTmp, 0, bytesOfmyVariant.Length);
+					byte[] aTmp			= new byte[buffer.Length + 1];
+					System.Array.Copy(buffer, 0, aTmp, 0, buffer.Length);
 					// The buffer has one extra zero byte, but the size passed excludes it.
-					Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, NativeMethods.REG_SZ, aTmp, bytesOfmyVariant.Length);
+					Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, NativeMethods.REG_SZ, aTmp, buffer.Length);
 				}
 				else
 				{
 					// The byte count is length times 2 with no terminator included.
-					Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, NativeMethods.REG_SZ, _data, (_data.Length * 2));
+					Win32ErrorCode = NativeMethods.RegSetValueEx(hKey, valueName, 0, NativeMethods.REG_SZ, text, (text.Length * 2));
 				}
 			}
 			else
@@ -1159,9 +1151,9 @@ namespace RenroNor.Registry
 		{
 			int err;
 			int lpType;
-			byte[] bytesOfmyVariant = null;
+			byte[] buffer = null;
 			this.ValidateHandle(false);
-			err = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
+			err = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
 			if (err != 0)
 			{
 				EvaluateWin32Error(err, null);
@@ -1174,11 +1166,11 @@ namespace RenroNor.Registry
 			string err = NativeErrorHelper.GetErrorMessage(hResult);
 			// Error 5 (access denied) maps to UnauthorizedAccessException, error 2 (not found)
 			// maps to IOException, and everything else becomes Win32Exception.
-			if (hResult == 5)
+			if (hResult == NativeMethods.ERROR_ACCESS_DENIED)
 			{
 				throw new UnauthorizedAccessException(err, new Exception(message));
 			}
-			else if (hResult == 2)
+			else if (hResult == NativeMethods.ERROR_FILE_NOT_FOUND)
 			{
 				throw new IOException(err, new Exception(message));
 			}
@@ -1211,28 +1203,28 @@ namespace RenroNor.Registry
 					System.Security.Permissions.RegistryPermission permission =
 						new System.Security.Permissions.RegistryPermission(
 							RegistryPermissionAccess.Create,
-							((((this.keyName + "\\") + subKeyName) + "\\") + ".")
+							this.keyName + "\\" + subKeyName + "\\."
 						);
 					permission.Demand();
 				}
 				else
 				{
 					RegistryPermission permission = new System.Security.Permissions.RegistryPermission(
-						RegistryPermissionAccess.Read, ((((this.keyName + "\\") + subKeyName) + "\\") + "."));
+						RegistryPermissionAccess.Read, this.keyName + "\\" + subKeyName + "\\.");
 					permission.Demand();
 					if (this.dispositionHandler != null)
 					{
-						RegistryCreationDispositionEventArgs args1 = new RegistryCreationDispositionEventArgs(CreationDisposition.Existing, this.keyName + @"\" + subKeyName);
+						RegistryCreationDispositionEventArgs args = new RegistryCreationDispositionEventArgs(CreationDisposition.Existing, this.keyName + @"\" + subKeyName);
 
 						if (this.synchronizingObject != null)
 						{
-							object[] args2 = new object[] { this, args1 };
+							object[] invokeArgs = new object[] { this, args };
 							// The disposition event runs asynchronously on the synchronizing
 							// object, or synchronously on the calling thread otherwise.
-							this.synchronizingObject.BeginInvoke(this.dispositionHandler, args2);
+							this.synchronizingObject.BeginInvoke(this.dispositionHandler, invokeArgs);
 							return registryKey;
 						}
-						this.dispositionHandler(this, args1);
+						this.dispositionHandler(this, args);
 					}
 					return registryKey;
 				}
@@ -1258,18 +1250,18 @@ namespace RenroNor.Registry
 				registryKey = new RegistryKey(result, true);
 				if (this.dispositionHandler != null)
 				{
-					RegistryCreationDispositionEventArgs args1;
-					object[] args2;
+					RegistryCreationDispositionEventArgs args;
+					object[] invokeArgs;
 
-					args1 = new RegistryCreationDispositionEventArgs(CreationDisposition.New, this.keyName + @"\" + subKeyName);
+					args = new RegistryCreationDispositionEventArgs(CreationDisposition.New, this.keyName + @"\" + subKeyName);
 					if (this.synchronizingObject != null)
 					{
-						args2 = new object[] { this, args1 };
-						this.synchronizingObject.BeginInvoke(this.dispositionHandler, args2);
+						invokeArgs = new object[] { this, args };
+						this.synchronizingObject.BeginInvoke(this.dispositionHandler, invokeArgs);
 					}
 					else
 					{
-						this.dispositionHandler(this, args1);
+						this.dispositionHandler(this, args);
 					}
 				}
 				string sz		= subKeyName != string.Empty ? @"\" + subKeyName : subKeyName;
@@ -1331,7 +1323,7 @@ namespace RenroNor.Registry
 			this.ValidateHandle(true);
 			if (this.remotekey == false)
 			{
-				System.Security.Permissions.RegistryPermission regPerms = new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Write, ((((this.keyName + "\\") + subKeyName) + "\\") + "."));
+				System.Security.Permissions.RegistryPermission regPerms = new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Write, this.keyName + "\\" + subKeyName + "\\.");
 				
 				regPerms.Demand();
 			}
@@ -1408,7 +1400,7 @@ namespace RenroNor.Registry
 				System.Security.Permissions.RegistryPermission regPerms =
 					new System.Security.Permissions.RegistryPermission(
 						System.Security.Permissions.RegistryPermissionAccess.Write,
-						((((this.keyName + "\\") + subKeyName) + "\\") + ".")
+						this.keyName + "\\" + subKeyName + "\\."
 					);
 				regPerms.Demand();
 			}
@@ -1530,7 +1522,7 @@ namespace RenroNor.Registry
 		{
 			int Win32ErrorCode;
 			int lpcbData;
-			byte[] bytesOfmyVariant = null;
+			byte[] buffer = null;
 			object result			= null;
 
 			System.Security.Permissions.RegistryPermission regPerms =
@@ -1542,7 +1534,7 @@ namespace RenroNor.Registry
 			this.ValidateHandle(false);
 			// Probe call with a null buffer: it fills only the type and the byte size that each
 			// case below allocates.
-			Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
+			Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
 			// The reported size is checked against MaxBufferLength before the error code, so an
 			// oversized value throws even when the probe also failed.
 			if (lpcbData > MaxBufferLength)
@@ -1560,26 +1552,26 @@ namespace RenroNor.Registry
 					// Performance data can report a size of zero on the probe call, so the first
 					// attempt uses a 32-byte buffer and the loop grows it.
 					int cbkData = lpcbData == 0 ? 32 : lpcbData;
-					bytesOfmyVariant = new byte[cbkData];
+					buffer = new byte[cbkData];
 					// The buffer grows by the gap between the size the API reports and the current
 					// size, so it ends up at the reported size. For example, a 32-byte buffer with
 					// a reported size of 100 grows by 68 to 100. This loop is the only retry path
 					// on a failed first query, and it is used only for HKEY_PERFORMANCE_DATA.
-					while ((Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData)) == NativeMethods.ERROR_MORE_DATA)
+					while ((Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData)) == NativeMethods.ERROR_MORE_DATA)
 					{
 						cbkData += System.Math.Abs(lpcbData - cbkData);
 						if (cbkData > MaxBufferLength)
 						{
 							throw new System.Security.SecurityException("The length of buffer necessary to allocate memory exceeds allowed value.");
 						}
-						bytesOfmyVariant = new byte[cbkData];
+						buffer = new byte[cbkData];
 					}
 					if (Win32ErrorCode != 0)
 					{
 						string err = NativeErrorHelper.GetErrorMessage(Win32ErrorCode);
 						throw new System.ComponentModel.Win32Exception(Win32ErrorCode, err);
 					}
-					result = bytesOfmyVariant;
+					result = buffer;
 				}
 				return result;
 			}
@@ -1594,11 +1586,11 @@ namespace RenroNor.Registry
 				{
 					if (defaultSysCharSize == 1)
 					{
-						bytesOfmyVariant = new byte[lpcbData];
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
+						buffer = new byte[lpcbData];
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
 						// In the single-byte path the last byte is dropped as the terminator, so
 						// an empty buffer (length 0) would make the count -1.
-						result = code.GetString(bytesOfmyVariant, 0, bytesOfmyVariant.Length - 1);
+						result = code.GetString(buffer, 0, buffer.Length - 1);
 					}
 					else
 					{
@@ -1612,9 +1604,9 @@ namespace RenroNor.Registry
 				{
 					if (defaultSysCharSize == 1)
 					{
-						bytesOfmyVariant = new byte[lpcbData];
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
-						expStr = code.GetString(bytesOfmyVariant, 0, bytesOfmyVariant.Length - 1);
+						buffer = new byte[lpcbData];
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
+						expStr = code.GetString(buffer, 0, buffer.Length - 1);
 						result = System.Environment.ExpandEnvironmentVariables(expStr);
 					}
 					else
@@ -1627,26 +1619,26 @@ namespace RenroNor.Registry
 				}
 				case NativeMethods.REG_BINARY:
 				{
-					bytesOfmyVariant = new byte[lpcbData];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
-					result = bytesOfmyVariant;
+					buffer = new byte[lpcbData];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
+					result = buffer;
 					break;
 				}
 				case NativeMethods.REG_DWORD:
 				{
 					// Four spare bytes past the reported size, so BitConverter.ToInt32 always has
 					// four bytes to read even if the stored value is shorter.
-					bytesOfmyVariant = new byte[lpcbData + 4];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
+					buffer = new byte[lpcbData + 4];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
 					// Read in machine byte order from the first four bytes of the buffer.
-					result = BitConverter.ToInt32(bytesOfmyVariant, 0);
+					result = BitConverter.ToInt32(buffer, 0);
 					break;
 				}
 				case 5: // REG_DWORD_BIG_ENDIAN
 				{
-					bytesOfmyVariant = new byte[lpcbData];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
-					result = bytesOfmyVariant;
+					buffer = new byte[lpcbData];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
+					result = buffer;
 					break;
 				}
 				case NativeMethods.REG_MULTI_SZ:
@@ -1654,19 +1646,19 @@ namespace RenroNor.Registry
 					System.Collections.ArrayList list	= new ArrayList(10);
 					if (defaultSysCharSize == 1) // On win98/ME
 					{
-						bytesOfmyVariant = new byte[lpcbData];
+						buffer = new byte[lpcbData];
 						strb = new System.Text.StringBuilder(20);
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
 						int index = 0;
 						int currentIndex;
-						int totalLength = bytesOfmyVariant.Length;
+						int totalLength = buffer.Length;
 						// Walks the buffer in runs that end at a zero byte. A zero at the start of
 						// a run, after text has been gathered, ends the current entry. A run that
 						// reaches the end of the buffer without a zero is dropped.
 						for (; index < totalLength; index = currentIndex + 1)
 						{
 							currentIndex = index;
-							while ((currentIndex < totalLength) && (bytesOfmyVariant[currentIndex] != 0))
+							while ((currentIndex < totalLength) && (buffer[currentIndex] != 0))
 							{
 								currentIndex++;
 							}
@@ -1674,7 +1666,7 @@ namespace RenroNor.Registry
 							{
 								if (strb.Length > 0)
 								{
-									char[] theChar = code.GetChars(new byte[] { (byte)bytesOfmyVariant[index] });
+									char[] theChar = code.GetChars(new byte[] { buffer[index] });
 									if (theChar[0] != '\0' || ((totalLength - index) <= 0))
 									{
 										list.Add(strb.ToString());
@@ -1682,7 +1674,7 @@ namespace RenroNor.Registry
 										continue;
 									}
 								}
-								strb.Append(code.GetString(bytesOfmyVariant, index, currentIndex - index));
+								strb.Append(code.GetString(buffer, index, currentIndex - index));
 								list.Add(strb.ToString());
 								strb = new System.Text.StringBuilder(20);
 							}
@@ -1690,20 +1682,20 @@ namespace RenroNor.Registry
 					}
 					else// 2 bytes per character
 					{
-						bytesOfmyVariant = new byte[lpcbData];
+						buffer = new byte[lpcbData];
 						strb = new System.Text.StringBuilder(20);
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
 						int index = 0;
 						int currentIndex;
-						int totalLength = bytesOfmyVariant.Length;
-						byte[] twoOfbytesOfmyVariant = new byte[2];
+						int totalLength = buffer.Length;
+						byte[] charBytes = new byte[2];
 						// In the two-byte path, runs are split on single zero bytes. A following
 						// pair that reads as a null character flushes the gathered text as one
 						// list entry.
 						for (; index < totalLength; index = currentIndex + 1)
 						{
 							currentIndex = index;
-							while ((currentIndex < totalLength) && (bytesOfmyVariant[currentIndex] != 0))
+							while ((currentIndex < totalLength) && (buffer[currentIndex] != 0))
 							{
 								currentIndex++;
 							}
@@ -1713,24 +1705,24 @@ namespace RenroNor.Registry
 								{
 									if (index < totalLength - 1)
 									{
-										twoOfbytesOfmyVariant[0]	= (byte)bytesOfmyVariant[index];
-										twoOfbytesOfmyVariant[1]	= (byte)bytesOfmyVariant[index+1];
+										charBytes[0]	= buffer[index];
+										charBytes[1]	= buffer[index+1];
 									}
 									else
 									{
 										// At the last byte there is no second byte, so it is
 										// doubled to form the character that is tested.
-										twoOfbytesOfmyVariant[0]	= (byte)bytesOfmyVariant[index];
-										twoOfbytesOfmyVariant[1]	= (byte)bytesOfmyVariant[index];
+										charBytes[0]	= buffer[index];
+										charBytes[1]	= buffer[index];
 									}
-									if (BitConverter.ToChar(twoOfbytesOfmyVariant, 0) <= '\0' || ((totalLength - index) <= 0))
+									if (BitConverter.ToChar(charBytes, 0) <= '\0' || ((totalLength - index) <= 0))
 									{
 										list.Add(strb.ToString());
 										strb = new System.Text.StringBuilder(20);
 										continue;
 									}
 								}
-								strb.Append(code.GetString(bytesOfmyVariant, index, currentIndex - index));
+								strb.Append(code.GetString(buffer, index, currentIndex - index));
 							}
 						}
 					}
@@ -1747,18 +1739,17 @@ namespace RenroNor.Registry
 				case 9: // REG_FULL_RESOURCE_DESCRIPTOR
 				case 10: // REG_RESOURCE_REQUIREMENTS_LIST
 				case 11: // REG_QWORD
-				case 999999:
 				{
-					bytesOfmyVariant = new byte[lpcbData];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
-					result = bytesOfmyVariant;
+					buffer = new byte[lpcbData];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
+					result = buffer;
 					break;
 				}
 				default:
 				{
-					bytesOfmyVariant = new byte[lpcbData];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out lpcbData);
-					result = bytesOfmyVariant;
+					buffer = new byte[lpcbData];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out lpcbData);
+					result = buffer;
 					break;
 				}
 			}
@@ -1770,7 +1761,7 @@ namespace RenroNor.Registry
 			int Win32ErrorCode;
 			int valueLength;
 			int lpType;
-			byte[] bytesOfmyVariant = null;
+			byte[] buffer = null;
 
 			System.Security.Permissions.RegistryPermission regPerms =
 				new System.Security.Permissions.RegistryPermission(
@@ -1779,7 +1770,7 @@ namespace RenroNor.Registry
 				);
 			regPerms.Demand();
 			this.ValidateHandle(false);
-			Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+			Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 			if (valueLength > MaxBufferLength)
 			{
 				throw new System.Security.SecurityException("The length of buffer necessary to allocate in memory exceeds allowed value.");
@@ -1792,15 +1783,15 @@ namespace RenroNor.Registry
 					int cbkData = valueLength == 0 ? 32 : valueLength;
 					// Same growth rule as QueryValueInternal: start at 32 bytes when the size is
 					// 0, then add the reported shortfall until ERROR_MORE_DATA stops.
-					bytesOfmyVariant = new byte[cbkData];
-					while ((Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength)) == NativeMethods.ERROR_MORE_DATA)
+					buffer = new byte[cbkData];
+					while ((Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength)) == NativeMethods.ERROR_MORE_DATA)
 					{
 						cbkData += System.Math.Abs(valueLength - cbkData);
 						if (cbkData > MaxBufferLength)
 						{
 							throw new System.Security.SecurityException("The length of buffer necessary to allocate in memory exceeds allowed value.");
 						}
-						bytesOfmyVariant = new byte[cbkData];
+						buffer = new byte[cbkData];
 					}
 					if (Win32ErrorCode != 0)
 					{
@@ -1811,7 +1802,7 @@ namespace RenroNor.Registry
 				// On a failed probe for a key other than performance data, the buffer is still
 				// null, so the caller gets null together with whatever type the probe wrote.
 				valueType = (RegistryValueType)lpType;
-				return bytesOfmyVariant;
+				return buffer;
 			}
 			int cp					= NativeMethods.GetACP();
 			Encoding code			= Encoding.GetEncoding(cp);
@@ -1824,8 +1815,8 @@ namespace RenroNor.Registry
 				{
 					if (defaultSysCharSize == 1)
 					{
-						bytesOfmyVariant = new byte[valueLength];
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+						buffer = new byte[valueLength];
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					}
 					else
 					{
@@ -1833,7 +1824,7 @@ namespace RenroNor.Registry
 						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, strb, out valueLength);
 						// The string form loses the stored terminator. The bytes returned are the
 						// UTF-16 encoding of the text alone.
-						bytesOfmyVariant = Encoding.Unicode.GetBytes(strb.ToString());
+						buffer = Encoding.Unicode.GetBytes(strb.ToString());
 					}
 					break;
 				}
@@ -1841,13 +1832,13 @@ namespace RenroNor.Registry
 				{
 					if (defaultSysCharSize == 1)
 					{
-						bytesOfmyVariant = new byte[valueLength];
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
-						expStr = code.GetString(bytesOfmyVariant, 0, bytesOfmyVariant.Length - 1);
+						buffer = new byte[valueLength];
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
+						expStr = code.GetString(buffer, 0, buffer.Length - 1);
 						expStr = System.Environment.ExpandEnvironmentVariables(expStr);
 						// The expanded text is re-encoded, so the length of the returned bytes can
 						// differ from the stored length.
-						bytesOfmyVariant = code.GetBytes(expStr);
+						buffer = code.GetBytes(expStr);
 					}
 					else
 					{
@@ -1855,41 +1846,41 @@ namespace RenroNor.Registry
 						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, expStrb, out valueLength);
 						expStr = expStrb.ToString();
 						expStr = System.Environment.ExpandEnvironmentVariables(expStr);
-						bytesOfmyVariant = Encoding.Unicode.GetBytes(expStr);
+						buffer = Encoding.Unicode.GetBytes(expStr);
 					}
 					break;
 				}
 				case NativeMethods.REG_BINARY:
 				{
-					bytesOfmyVariant = new byte[valueLength];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+					buffer = new byte[valueLength];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					break;
 				}
 				case NativeMethods.REG_DWORD:
 				{
 					// Same four-byte padding as QueryValueInternal. The returned array is
 					// therefore four bytes longer than the stored data.
-					bytesOfmyVariant = new byte[valueLength + 4];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+					buffer = new byte[valueLength + 4];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					break;
 				}
 				case 5: // REG_DWORD_BIG_ENDIAN
 				{
-					bytesOfmyVariant = new byte[valueLength];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+					buffer = new byte[valueLength];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					break;
 				}
 				case NativeMethods.REG_MULTI_SZ:
 				{
 					if (defaultSysCharSize == 1) // On win98/ME
 					{
-						bytesOfmyVariant = new byte[valueLength];
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+						buffer = new byte[valueLength];
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					}
 					else
 					{
-						bytesOfmyVariant = new byte[valueLength];
-						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+						buffer = new byte[valueLength];
+						Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					}
 					break;
 				}
@@ -1899,21 +1890,20 @@ namespace RenroNor.Registry
 				case 9: // REG_FULL_RESOURCE_DESCRIPTOR
 				case 10: // REG_RESOURCE_REQUIREMENTS_LIST
 				case 11: // REG_QWORD
-				case 999999:
 				{
-					bytesOfmyVariant = new byte[valueLength];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+					buffer = new byte[valueLength];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					break;
 				}
 				default:
 				{
-					bytesOfmyVariant = new byte[valueLength];
-					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, bytesOfmyVariant, out valueLength);
+					buffer = new byte[valueLength];
+					Win32ErrorCode = NativeMethods.RegQueryValueEx(this.hKey, valueName, null, out lpType, buffer, out valueLength);
 					break;
 				}
 			}
 			valueType = (RegistryValueType)lpType;
-			return bytesOfmyVariant;
+			return buffer;
 		}
 
 		/// <summary>
@@ -1926,8 +1916,7 @@ namespace RenroNor.Registry
 		public object QueryValue(string valueName)
 		{
 			int valueType;
-			object result = QueryValueInternal(valueName, out valueType);
-			return result;
+			return QueryValueInternal(valueName, out valueType);
 		}
 		
 		/// <summary>
@@ -1942,7 +1931,7 @@ namespace RenroNor.Registry
 			this.ValidateHandle(false);
 			if (remotekey == false)
 			{
-				System.Security.Permissions.RegistryPermission regPerms = new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Read, ((this.keyName + @"\") + this.subKeyName + @"\."));
+				System.Security.Permissions.RegistryPermission regPerms = new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Read, this.keyName + @"\" + this.subKeyName + @"\.");
 				regPerms.Demand();
 			}
 			else
@@ -1956,24 +1945,23 @@ namespace RenroNor.Registry
 			{
 				return result;
 			}
-			int cch;
-			result			= new ValueEntry[cch = valueNamesArray.Length];
+			int valueCount	= valueNamesArray.Length;
+			result			= new ValueEntry[valueCount];
 			byte[] lpValueBuf	= null;
-			int Err				= 0;
+			int err				= 0;
 			int size			= 0;
-			NativeValent[] Values = null;
-			Values				= new NativeValent[cch];
-			for (int i = 0; i < cch; i = i + 1)
+			NativeValent[] valents	= new NativeValent[valueCount];
+			for (int i = 0; i < valueCount; i++)
 			{
-				Values[i].ve_valuename = valueNamesArray[i];
+				valents[i].ve_valuename = valueNamesArray[i];
 			}
 			// The required size is found by retrying while ERROR_MORE_DATA comes back. The cap
 			// scales with the value count: for example, 3 values allow up to 3 × MaxBufferLength
 			// bytes.
-			while ((Err = NativeMethods.RegQueryMultipleValues(this.hKey, Values, cch, lpValueBuf, ref size)) == NativeMethods.ERROR_MORE_DATA)
+			while ((err = NativeMethods.RegQueryMultipleValues(this.hKey, valents, valueCount, lpValueBuf, ref size)) == NativeMethods.ERROR_MORE_DATA)
 			{
 				// limit the buffer to the allowed length per value
-				if (size <= (MaxBufferLength * cch))
+				if (size <= (MaxBufferLength * valueCount))
 				{
 					lpValueBuf = new byte[size];
 				}
@@ -1982,23 +1970,23 @@ namespace RenroNor.Registry
 					throw new System.Security.SecurityException("The length of buffer necessary to allocate memory exceeds allowed value.");
 				}
 			}
-			if (Err != 0)
+			if (err != 0)
 			{
-				EvaluateWin32Error(Err, null);
+				EvaluateWin32Error(err, null);
 			}
 			else
 			{
-				for (int i = 0; i < cch; i = i + 1)
+				for (int i = 0; i < valueCount; i++)
 				{
-					byte[] sz = new byte[Values[i].ve_valuelen];
-					if (Values[i].ve_valuelen > 0)
+					byte[] data = new byte[valents[i].ve_valuelen];
+					if (valents[i].ve_valuelen > 0)
 					{
 						// Each value's data is copied whole out of lpValueBuf through its pointer
 						// (MemoryMarshaler's copies stop at MaxBufferSize). Zero-length values keep
 						// an empty array.
-						Marshal.Copy(Values[i].ve_valueptr, sz, 0, Values[i].ve_valuelen);
+						Marshal.Copy(valents[i].ve_valueptr, data, 0, valents[i].ve_valuelen);
 					}
-					result[i] = new ValueEntry(Values[i].ve_valuename, sz, (RegistryValueType)Values[i].ve_type);
+					result[i] = new ValueEntry(valents[i].ve_valuename, data, (RegistryValueType)valents[i].ve_type);
 				}
 			}
 			return result;
@@ -2010,14 +1998,8 @@ namespace RenroNor.Registry
 		/// </summary>
 		public bool QueryOnValueExist(string valueName)
 		{
-			bool condition				= false;
 			int type;
-			object data					= this.QueryValueInternal(valueName, out type);
-			if (data == null)
-			{
-				condition = true;
-			}
-			return (condition == true) ? false : true;
+			return this.QueryValueInternal(valueName, out type) != null;
 		}
 
 		internal bool QueryOnKeyExist(string subKeyName, bool needWrite, out RegistryKey registryKey)
@@ -2027,7 +2009,7 @@ namespace RenroNor.Registry
 			{
 				System.Security.Permissions.RegistryPermission regPerms =
 					new System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Read,
-						((this.keyName + @"\") + subKeyName + @"\."));
+						this.keyName + @"\" + subKeyName + @"\.");
 				regPerms.Demand();
 			}
 			else
@@ -2068,7 +2050,7 @@ namespace RenroNor.Registry
 				System.Security.Permissions.RegistryPermission regPerms =
 					new System.Security.Permissions.RegistryPermission(
 						System.Security.Permissions.RegistryPermissionAccess.Read,
-						((this.keyName + @"\") + subKeyName + @"\."));
+						this.keyName + @"\" + subKeyName + @"\.");
 				regPerms.Demand();
 			}
 			else
@@ -2116,7 +2098,7 @@ namespace RenroNor.Registry
 				System.Security.Permissions.RegistryPermission regPerms =
 					new System.Security.Permissions.RegistryPermission(
 						System.Security.Permissions.RegistryPermissionAccess.Read,
-						((this.keyName + @"\") + subKeyName + @"\."));
+						this.keyName + @"\" + subKeyName + @"\.");
 				regPerms.Demand();
 			}
 			else
@@ -2160,7 +2142,7 @@ namespace RenroNor.Registry
 				System.Security.Permissions.RegistryPermission regPerms =
 					new System.Security.Permissions.RegistryPermission(
 						System.Security.Permissions.RegistryPermissionAccess.Read,
-						((this.keyName + @"\") + subKeyName + @"\."));
+						this.keyName + @"\" + subKeyName + @"\.");
 				regPerms.Demand();
 			}
 			else
@@ -2357,11 +2339,11 @@ namespace RenroNor.Registry
 			try
 			{
 				RegistryKeyList keys	= new RegistryKeyList(hOpenedKey, ShortName);
-				RegistryKeyEnumeratorEx keys1	= keys.GetEnumerator();
+				RegistryKeyEnumeratorEx enumerator	= keys.GetEnumerator();
 				ValueEntry[] lpData				= null;
-				while (keys1.MoveNext())
+				while (enumerator.MoveNext())
 				{
-					if (keys1.Current == ShortName)
+					if (enumerator.Current == ShortName)
 					{
 						lpData = this.QueryMultipleValues();
 						foreach (ValueEntry valueEntry in lpData)
@@ -2378,7 +2360,7 @@ namespace RenroNor.Registry
 						{
 							// Turns the enumerated path into a path relative to the destination by
 							// removing "ShortName\".
-							string currentName	= keys1.Current.Replace(ShortName + @"\", string.Empty);
+							string currentName	= enumerator.Current.Replace(ShortName + @"\", string.Empty);
 							// 0xF003F: KEY_ALL_ACCESS
 							if (registryKey.QueryOnKeyExist(currentName, out hDest, 0xF003F) == false)
 							{
@@ -2395,7 +2377,7 @@ namespace RenroNor.Registry
 							}
 							// Source subkeys are opened from the root by their full path, so
 							// ShortName must be root-relative.
-							hKey = hOpenedKey.OpenSubKey(keys1.Current);
+							hKey = hOpenedKey.OpenSubKey(enumerator.Current);
 							lpData = hKey.QueryMultipleValues();
 							foreach (ValueEntry valueEntry in lpData)
 							{
@@ -2406,16 +2388,16 @@ namespace RenroNor.Registry
 						{
 							if (this.errorHandler != null)
 							{
-								RegistryCopyExceptionEventArgs args1 = new RegistryCopyExceptionEventArgs(keys1.Current, exn);
+								RegistryCopyExceptionEventArgs args = new RegistryCopyExceptionEventArgs(enumerator.Current, exn);
 
 								if (this.synchronizingObject != null)
 								{
-									object[] args2 = new object[] { this, args1 };
-									this.synchronizingObject.BeginInvoke(this.errorHandler, args2);
+									object[] invokeArgs = new object[] { this, args };
+									this.synchronizingObject.BeginInvoke(this.errorHandler, invokeArgs);
 								}
 								else
 								{
-									this.errorHandler(this, args1);
+									this.errorHandler(this, args);
 								}
 							}
 						}
@@ -2457,9 +2439,9 @@ namespace RenroNor.Registry
 			try
 			{
 				RegistryKeyList keys	= new RegistryKeyList(hOpenedKey, ShortName);
-				RegistryKeyEnumeratorEx keys1	= keys.GetEnumerator();
+				RegistryKeyEnumeratorEx enumerator	= keys.GetEnumerator();
 				ValueEntry[] lpData				= null;
-				while (keys1.MoveNext())
+				while (enumerator.MoveNext())
 				{
 					if (fileWatchEvent.RegistryChanged)
 					{
@@ -2467,7 +2449,7 @@ namespace RenroNor.Registry
 					}
 					// The entry equal to ShortName is the source key itself. Its values go
 					// straight into the destination, which is flushed.
-					if (keys1.Current == ShortName)
+					if (enumerator.Current == ShortName)
 					{
 						lpData = this.QueryMultipleValues();
 						foreach (ValueEntry valueEntry in lpData)
@@ -2482,7 +2464,7 @@ namespace RenroNor.Registry
 						RegistryKey hKey 	= null;
 						try
 						{
-							string currentName	=  keys1.Current.Replace(ShortName + @"\", string.Empty);
+							string currentName	=  enumerator.Current.Replace(ShortName + @"\", string.Empty);
 							// 0xF003F: KEY_ALL_ACCESS
 							if (registryKey.QueryOnKeyExist(currentName, out hDest, 0xF003F) == false)
 							{
@@ -2497,7 +2479,7 @@ namespace RenroNor.Registry
 								}
 								hDest = registryKey.OpenSubKey(currentName, true, 0xF003F);
 							}
-							hKey = hOpenedKey.OpenSubKey(keys1.Current);
+							hKey = hOpenedKey.OpenSubKey(enumerator.Current);
 							lpData = hKey.QueryMultipleValues();
 							foreach (ValueEntry valueEntry in lpData)
 							{
@@ -2671,34 +2653,34 @@ namespace RenroNor.Registry
 				// This header line marks the file as a regedit export, and each key follows as a
 				// bracketed full name with its value lines.
 				swOfFile.WriteLine("Windows Registry Editor Version 5.00");
-				RegistryKey _registryKey		= null;
+				RegistryKey subKey		= null;
 				while (enumerator.MoveNext())
 				{
 					swOfFile.BaseStream.Seek(0, SeekOrigin.End);
 					// Every enumerated key is opened with write access. A key that cannot be
 					// opened aborts the export, leaving a partial file behind.
-					_registryKey = hOpenedKey.OpenSubKey(enumerator.Current, true);
-					if (_registryKey == null)
+					subKey = hOpenedKey.OpenSubKey(enumerator.Current, true);
+					if (subKey == null)
 					{
 						throw new System.InvalidOperationException("Opening one of the child's subkey failed.");
 					}
 					swOfFile.WriteLine();
-					swOfFile.WriteLine("[{0}]", _registryKey.FullName);
+					swOfFile.WriteLine("[{0}]", subKey.FullName);
 					try
 					{
-						values = _registryKey.QueryMultipleValues();
-						foreach (ValueEntry valueEntrry in values)
+						values = subKey.QueryMultipleValues();
+						foreach (ValueEntry valueEntry in values)
 						{
 							StringBuilder sb = new StringBuilder();
-							RegistryExporter.ToText(valueEntrry.Name, valueEntrry, ref sb);
+							RegistryExporter.ToText(valueEntry.Name, valueEntry, ref sb);
 							swOfFile.WriteLine(sb.ToString());
 						}
 					}
 					finally
 					{
-						if (_registryKey != null)
+						if (subKey != null)
 						{
-							_registryKey.Close();
+							subKey.Close();
 						}
 					}
 				}
@@ -2745,19 +2727,19 @@ namespace RenroNor.Registry
 				xwOfFile.WriteAttributeString("user", Environment.UserName);
 				xwOfFile.WriteStartElement("root");
 				xwOfFile.WriteAttributeString("name", RootKeyName);
-				RegistryKey _registryKey				= null;
+				RegistryKey subKey				= null;
 				while (enumerator.MoveNext())
 				{
 					xwOfFile.WriteStartElement("key");
 					xwOfFile.WriteAttributeString("name", enumerator.Current);
-					_registryKey = hOpenedKey.OpenSubKey(enumerator.Current, true);
-					if (_registryKey == null)
+					subKey = hOpenedKey.OpenSubKey(enumerator.Current, true);
+					if (subKey == null)
 					{
 						throw new System.InvalidOperationException("Opening one of the child's key failed.");
 					}
 					try
 					{
-						values = _registryKey.QueryMultipleValues();
+						values = subKey.QueryMultipleValues();
 						foreach (ValueEntry valueEntry in values)
 						{
 							RegistryExporter.ToXml(valueEntry.Name, valueEntry.Data, ref xwOfFile);
@@ -2765,9 +2747,9 @@ namespace RenroNor.Registry
 					}
 					finally
 					{
-						if (_registryKey != null)
+						if (subKey != null)
 						{
-							_registryKey.Close();
+							subKey.Close();
 						}
 					}
 					xwOfFile.WriteEndElement();
@@ -2808,12 +2790,12 @@ namespace RenroNor.Registry
 			{
 				throw new System.ArgumentException("filePath");
 			}
-			string sz = filePath.Substring(lastFound + 1).ToLower();
-			if (sz != "txt" & sz != "reg" & fileType == OutputFile.Text)
+			string extension = filePath.Substring(lastFound + 1).ToLower();
+			if (extension != "txt" & extension != "reg" & fileType == OutputFile.Text)
 			{
 				throw new System.ArgumentException("filePath");
 			}
-			else if (sz != "xml" & fileType == OutputFile.Xml)
+			else if (extension != "xml" & fileType == OutputFile.Xml)
 			{
 				throw new System.ArgumentException("filePath");
 			}
@@ -2941,7 +2923,7 @@ namespace RenroNor.Registry
 		/// </summary>
 		internal void EnumerateKey(string subkey, ref RegistryKeyList list, ref int index)
 		{
-			RegistryKey _hKey = null;
+			RegistryKey openedKey = null;
 			int access = 0xA0319;
 			try
 			{
@@ -2950,17 +2932,14 @@ namespace RenroNor.Registry
 					index++;
 					list.Add(subkey);
 				}
-				if (SubKeyCount > 0 && QueryOnKeyExist(subkey, out _hKey, access) == true && _hKey != null)
+				if (SubKeyCount > 0 && QueryOnKeyExist(subkey, out openedKey, access) == true && openedKey != null)
 				{
-					using (RegistryKeyEnumerator enumerator = new RegistryKeyEnumerator(_hKey, access))
+					using (RegistryKeyEnumerator enumerator = new RegistryKeyEnumerator(openedKey, access))
 					{
 						while (enumerator.MoveNext())
 						{
-							string temp1 = subkey != string.Empty ? @"\" + enumerator.Current : enumerator.Current;
-							// Both branches of the condition produce subkey + temp1, so the path
-							// is always built from the parent subkey.
-							string temp2 = subkey != string.Empty ? subkey + temp1 : subkey + temp1;
-							EnumerateKey(temp2, ref list, ref index);
+							string childName = subkey != string.Empty ? @"\" + enumerator.Current : enumerator.Current;
+							EnumerateKey(subkey + childName, ref list, ref index);
 						}
 					}
 				}
@@ -2968,9 +2947,9 @@ namespace RenroNor.Registry
 			catch { }
 			finally
 			{
-				if (_hKey != null)
+				if (openedKey != null)
 				{
-					_hKey.Close();
+					openedKey.Close();
 				}
 			}
 		}
@@ -3020,15 +2999,15 @@ namespace RenroNor.Registry
 				for (; numOfOffset < privileges.Length; numOfOffset++)
 				{
 					int size	= Marshal.SizeOf(typeof(NativeLuidAndAttributes));
-					byte[] buffer2 = new byte[size];
-					fixed (byte* entryValue = &(buffer2[0]))
+					byte[] entryBytes = new byte[size];
+					fixed (byte* entryValue = &(entryBytes[0]))
 					{
 						NativeMethods.LookupPrivilegeValue(null, privileges[numOfOffset], LUID);
 						Marshal.StructureToPtr(new NativeLuidAndAttributes() { Luid = LUID, Attributes = enable ? NativeMethods.SE_PRIVILEGE_ENABLED : 0 }, (nint)entryValue, false);
 						// Each entry is marshalled into its own buffer and then copied into place.
 						// numOfAdded tracks the write offset.
-						System.Array.Copy(buffer2, 0, bytes, numOfAdded, buffer2.Length);
-						numOfAdded += buffer2.Length;
+						System.Array.Copy(entryBytes, 0, bytes, numOfAdded, entryBytes.Length);
+						numOfAdded += entryBytes.Length;
 					}
 				}
 				// Marshal to IntPtr
@@ -3048,7 +3027,7 @@ namespace RenroNor.Registry
 					}
 					// The token is closed on both the success path and the failure path.
 					NativeMethods.CloseHandle(hProcessToken);
-					return (Win32ErrorCode == 0) ? true : false;
+					return Win32ErrorCode == 0;
 				}
 			}
 		}
@@ -3124,7 +3103,7 @@ namespace RenroNor.Registry
 							string[] names	= registryKey.QuerySubKeyNames();
 							// Names are pushed in reverse so that the pops visit them in
 							// enumeration order.
-							for (int index	= unchecked(names.Length - 1); index >= 0; index--)
+							for (int index	= names.Length - 1; index >= 0; index--)
 							{
 								// Child paths are stored relative to the enumerated key. At the
 								// top level the bare name is used.
@@ -3158,8 +3137,7 @@ namespace RenroNor.Registry
 					}
 					// Yields a path relative to the enumerated key: the parent path and the child
 					// name, or the bare child name at the top level.
-					string sz = parent == string.Empty ? workEnumerator.Current as string : parent + @"\" + workEnumerator.Current;
-					return sz;
+					return parent == string.Empty ? workEnumerator.Current as string : parent + @"\" + workEnumerator.Current;
 				}
 			}
 			
