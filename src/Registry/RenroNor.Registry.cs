@@ -414,46 +414,32 @@ namespace RenroNor.Collections {
     }
     
     public override int Add(string element) {
-      int addValue1;
-      // The result is copied to a local inside the lock and returned after it, the same pattern as
-      // the other getters below.
-      lock (_root) { addValue1 = this._list.Add(element); }
-      return addValue1;
+      lock (_root) { return this._list.Add(element); }
     }
     
     public override bool Contains(object element) { 
-      bool containsValue;
-      lock (_root) { containsValue = this._list.Contains(element); }
-      return containsValue;
+      lock (_root) { return this._list.Contains(element); }
     }
 
     [SuppressMessage("Microsoft.Performance", 
       "CA1820:TestForEmptyStringsUsingStringLength")]
     public override bool Contains(string element) { 
-      bool containsValue;
-      lock (_root) { containsValue = this._list.Contains(element); }
-      return containsValue;
+      lock (_root) { return this._list.Contains(element); }
     }
 
     [SuppressMessage("Microsoft.Naming", 
       "CA1716:IdentifiersShouldNotMatchKeywords",
       Justification = "Method name replies on inheritance rules.")]
     public override StringList Clone() {
-      StringList cloneValue;
-      lock (_root) { cloneValue = this._list.Clone(); }
-      return cloneValue;
+      lock (_root) { return this._list.Clone(); }
     }
 
     public override int[] IndexOfAll(string element) {
-      int[] indexvalue;
-      lock (_root) { indexvalue = this._list.IndexOfAll(element); }
-      return indexvalue;
+      lock (_root) { return this._list.IndexOfAll(element); }
     }
 
     public override int[] IndexOfAll(string element, int startIndex) {
-      int[] indexValueAll;
-      lock (_root) { indexValueAll = this._list.IndexOfAll(element, startIndex); }
-      return indexValueAll;
+      lock (_root) { return this._list.IndexOfAll(element, startIndex); }
     }
 
     [SuppressMessage("Microsoft.Naming",
@@ -461,9 +447,7 @@ namespace RenroNor.Collections {
       MessageId = "int", 
       Justification = "Intentional.")]
     public override int IndexOf(string element) {
-      int indexOfValue;
-      lock (_root) { indexOfValue = _list.IndexOf(element); }
-      return indexOfValue;
+      lock (_root) { return _list.IndexOf(element); }
     }
 
     public override bool IsReadOnly {
@@ -514,9 +498,7 @@ namespace RenroNor.Collections {
     
     public override int Capacity {
       get {
-        int capacityValue;
-        lock (_root) { capacityValue = this._list.Capacity; }
-        return capacityValue;
+        lock (_root) { return this._list.Capacity; }
       }
       set {
         lock (this._root) { this._list.Capacity = value; }
@@ -525,9 +507,7 @@ namespace RenroNor.Collections {
     
     public override int Count {
       get {  
-        int countValue;
-        lock (_root) { countValue = this._list.Count; }
-        return countValue;
+        lock (_root) { return this._list.Count; }
       }
     }
     
@@ -537,9 +517,7 @@ namespace RenroNor.Collections {
       Justification = "Intentional.")]
     public override string this[int index] {
       get {
-        string StringValue;
-        lock (_root) { StringValue = this._list[index]; }
-        return StringValue;
+        lock (_root) { return this._list[index]; }
       }
       
       set {
@@ -548,9 +526,7 @@ namespace RenroNor.Collections {
     }     
     
     public override string[] ToArray() {        
-      string[] arrayValue;
-      lock (_root) { arrayValue = this._list.ToArray(); }
-      return arrayValue;
+      lock (_root) { return this._list.ToArray(); }
     }
     
     public override void TrimToSize() {
@@ -577,22 +553,18 @@ namespace RenroNor.Collections {
     }
     
     public override StringListEnumerator GetEnumerator() {
-      StringListEnumerator enumerator;
       // Only creating the enumerator is locked. Moving through it later happens outside the lock,
       // so a caller who needs a stable view has to lock SyncRoot for the whole loop.
-      lock (this._root) { enumerator = this._list.GetEnumerator(); }
-      return enumerator;
+      lock (this._root) { return this._list.GetEnumerator(); }
     }
     
     [SuppressMessage("Microsoft.Naming", 
       "CA1716:IdentifiersShouldNotMatchKeywords",
       MessageId="Return")]
     public override int Compare(string key1, string key2) {
-      int compareValue;
       // Forwards to the wrapped list's Compare, which the sort at index and length relies on for
       // ordering.
-      lock (_root) { compareValue = this._list.Compare(key1, key2); }
-      return compareValue;
+      lock (_root) { return this._list.Compare(key1, key2); }
     }
   }  // End of SyncStringList class
 }
