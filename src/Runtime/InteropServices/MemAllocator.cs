@@ -134,7 +134,7 @@ namespace RenroNor.Runtime.InteropServices
 				// MemAllocator raises TypeInitializationException.
 				throw new System.ComponentModel.Win32Exception(LastErrorCode, NativeErrorHelper.GetErrorMessage(LastErrorCode));
 			}
-			zero = Convert.ToByte( 0 );
+			zero = 0;
 		}
 
 

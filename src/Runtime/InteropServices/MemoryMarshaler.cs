@@ -183,7 +183,6 @@ namespace RenroNor.Runtime.InteropServices
 					Marshal.StructureToPtr(structs[i], (IntPtr)pointer, false);
 					Array.Copy(tmp, 0, buf, offset, size);
 					offset += size;
-					continue;
 				}
 			}
 
@@ -460,7 +459,7 @@ namespace RenroNor.Runtime.InteropServices
 			// offset stays fixed while ptr moves 2 bytes per character, so character k is read at
 			// ptr + offset + 2k. Through ref, the caller's pointer ends advanced by twice the
 			// string length.
-			while ((ch = MemoryMarshaler.ReadCharInternal(ref ptr, (int)offset)) != '\0')
+			while ((ch = MemoryMarshaler.ReadCharInternal(ref ptr, offset)) != '\0')
 			{
 				value.Append(ch);
 
@@ -506,7 +505,7 @@ namespace RenroNor.Runtime.InteropServices
 			{
 				values.Add(value);
 				ptr = (IntPtr)checked(ptr.ToInt64() + 2); // + sizeof(short)
-			};
+			}
 
 			string[] valuesArray = new string[values.Count];
 			values.CopyTo(valuesArray);
@@ -537,7 +536,7 @@ namespace RenroNor.Runtime.InteropServices
 			{
 				values.Add(value);
 				ptr = (IntPtr)checked(ptr.ToInt64() + 1); // + sizeof(char)
-			};
+			}
 
 			string[] valuesArray = new string[values.Count];
 			values.CopyTo(valuesArray);
@@ -557,7 +556,7 @@ namespace RenroNor.Runtime.InteropServices
 
 			// Each byte is widened straight to a char, so bytes above 0x7F become U+0080 to U+00FF
 			// rather than characters from the system ANSI code page.
-			while ((ch = MemoryMarshaler.ReadByte(ptr, (int)offset)) != zero)
+			while ((ch = MemoryMarshaler.ReadByte(ptr, offset)) != zero)
 			{
 				value.Append((char)ch);
 
@@ -1396,7 +1395,7 @@ namespace RenroNor.Runtime.InteropServices
 			// Cache a zero constant, we will use it as minor iterator in some
 			// calls (for an ex. PtrToStringAnsi*) and zero in SecureZeroMemory call.
 			//
-			MemoryMarshaler.zero = Convert.ToByte(0x00);
+			MemoryMarshaler.zero = 0;
 
 			// Cache a maximum buffer size of core buffer in this type.
 			// Note that this value assigned from BUFFER_SIZE constant

@@ -61,7 +61,7 @@ namespace RenroNor.Runtime.InteropServices
 			// Resolves the VirtualAlloc and VirtualFree imports up front, so a missing entry point
 			// fails when the type is first used rather than in the middle of an allocation.
 			Marshal.PrelinkAll( typeof( VxMemAllocator ) );
-			zero = Convert.ToByte( 0 );
+			zero = 0;
 		}
 
 
