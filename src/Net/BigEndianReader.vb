@@ -157,9 +157,9 @@ Namespace RenroNor.Net
         ''' array.
         ''' </summary>
         ''' <param name="count">The quantity of bytes being read.</param>
-        ''' <returns>The array of bytes that was readen.</returns>
+        ''' <returns>The array of bytes that was bytesRead.</returns>
         ''' <exception cref="ArgumentOutOfRangeException">
-        ''' The value for the quantity of readen bytes was out of range.
+        ''' The value for the quantity of bytesRead bytes was out of range.
         ''' </exception>
         ''' <exception cref="ObjectDisposedException">
         ''' The operation cannot be performed because the current stream was closed.
@@ -174,13 +174,13 @@ Namespace RenroNor.Net
             Dim result() As Byte = New Byte(count - 1) {}
             Dim offset As Int32 = 0
 
-            Dim readen As Int32
+            Dim bytesRead As Int32
             Do
                 ' Read may return fewer bytes than asked, so reading goes on until count is met or
                 ' the stream ends.
-                readen = m_stream.Read(result, offset, count)
-                If (readen = 0) Then Exit Do
-                offset += readen : count -= readen
+                bytesRead = m_stream.Read(result, offset, count)
+                If (bytesRead = 0) Then Exit Do
+                offset += bytesRead : count -= bytesRead
             Loop While (count > 0)
 
             ' At the end of the stream the result is trimmed instead of raising an error; asking
@@ -350,7 +350,7 @@ Namespace RenroNor.Net
                     number = m_stream.Read(m_buffer, offset, numBytes - offset)
 
                     If (number = 0) Then
-                        '' No data was readen from the stream.
+                        '' No data was bytesRead from the stream.
                         Throw New EndOfStreamException( _
                              "Unable to read beyond the end of the stream.")
                     End If
@@ -390,7 +390,7 @@ Namespace RenroNor.Net
                 m_charBuffer = New Char(MaxCharBytesSize - 1) {}
             End If
 
-            Dim enc As Text.StringBuilder = Nothing
+            Dim builder As Text.StringBuilder = Nothing
 
             '' We have a string of non-zero length. Now create to do 
             '' the actual reading.
@@ -421,16 +421,16 @@ Namespace RenroNor.Net
 
                 '' We've already read data, this will require the 
                 '' string builder type route.
-                If (enc Is Nothing) Then
-                    enc = New Text.StringBuilder(strLength)
+                If (builder Is Nothing) Then
+                    builder = New Text.StringBuilder(strLength)
                 End If
 
-                enc.Append(m_charBuffer, 0, numRead)
+                builder.Append(m_charBuffer, 0, numRead)
                 ' currPos counts bytes consumed, not characters, because it is compared with the
                 ' byte length.
                 currPos += toRead
             Loop Until (currPos >= strLength)
-            Return enc.ToString
+            Return builder.ToString
         End Function
 
         ''' <summary>
@@ -438,20 +438,20 @@ Namespace RenroNor.Net
         ''' byte follows. Example: bytes AC 02 give 0x2C + (2 &lt;&lt; 7) = 300.
         ''' </summary>
         Protected Friend Function Read7BitEncodedInt() As Int32
-            Dim num As Int32 = 0, num2 As Int32 = 0
-            Dim num3 As Byte
+            Dim result As Int32 = 0, shift As Int32 = 0
+            Dim current As Byte
 
             '' Read the 7-bit integer byte by byte.
             Do
                 '' Read the encoded int's next byte.
-                num3 = ReadUInt8()
+                current = ReadUInt8()
 
-                '' Add its lower 7 bits into our num.
-                num = num Or (num3 And 127) << num2
-                num2 += 7
-            Loop While ((num3 And 128) <> 0)
+                '' Add its lower 7 bits into the result.
+                result = result Or (current And 127) << shift
+                shift += 7
+            Loop While ((current And 128) <> 0)
 
-            Return num
+            Return result
         End Function
 
     End Class

@@ -38,11 +38,11 @@ Namespace RenroNor.Reflection
 		''' later typed lookup finds a match.
 		''' </summary>
 		Public Overrides Function ContainsTargetMember(ByVal memberName As String, ByVal type As Type) As Boolean
-			Dim membersType As System.Reflection.MemberInfo()
+			Dim members As System.Reflection.MemberInfo()
 
-			membersType = type.GetMembers(Me.InvokeAttributes)
+			members = type.GetMembers(Me.InvokeAttributes)
 
-			For Each member As System.Reflection.MemberInfo In membersType
+			For Each member As System.Reflection.MemberInfo In members
 				If String.Compare(member.Name, memberName, True, System.Globalization.CultureInfo.InvariantCulture) = 0 Then Return True
 			Next
 
@@ -188,18 +188,18 @@ Namespace RenroNor.Reflection
 		End Function
 
 		Private Function GetField(ByVal memberName As String, ByVal targetType As Type) As Object Implements IReflectField.GetField
-			Return Me.GetorSetObjectFieldInternal(memberName, Nothing, targetType, FieldMode.Get, Nothing)
+			Return Me.GetOrSetObjectFieldInternal(memberName, Nothing, targetType, FieldMode.Get, Nothing)
 		End Function
 
 		Private Function GetField(ByVal memberName As String, ByVal target As Object, ByVal targetType As Type) As Object Implements IReflectField.GetField
-			Return Me.GetorSetObjectFieldInternal(memberName, target, targetType, FieldMode.Get, Nothing)
+			Return Me.GetOrSetObjectFieldInternal(memberName, target, targetType, FieldMode.Get, Nothing)
 		End Function
 
 		''' <summary>
 		''' Sets the value to a field of the type.
 		''' </summary>
 		Private Sub SetField(ByVal memberName As String, ByVal targetType As Type, ByVal value As Object) Implements IReflectField.SetField
-			Me.GetorSetObjectFieldInternal(memberName, Nothing, targetType, FieldMode.Set, value)
+			Me.GetOrSetObjectFieldInternal(memberName, Nothing, targetType, FieldMode.Set, value)
 		End Sub
 
 		''' <summary>
@@ -207,14 +207,14 @@ Namespace RenroNor.Reflection
 		''' </summary>
 		''' <param name="target">The explicit source target that has to be resolved.</param>
 		Private Sub SetField(ByVal memberName As String, ByVal target As Object, ByVal targetType As Type, ByVal value As Object) Implements IReflectField.SetField
-			GetorSetObjectFieldInternal(memberName, target, targetType, FieldMode.Set, value)
+			GetOrSetObjectFieldInternal(memberName, target, targetType, FieldMode.Set, value)
 		End Sub
 
 		''' <summary>
 		''' Sets or gets the value from or to a field of the specified object.
 		''' </summary>
 		''' <param name="target">The explicit source target that has to be resolved.</param>
-		Private Function GetorSetObjectFieldInternal(ByVal memberName As String, ByVal target As Object, ByVal targetType As Type, ByVal mode As FieldMode, ByVal value As Object) As Object
+		Private Function GetOrSetObjectFieldInternal(ByVal memberName As String, ByVal target As Object, ByVal targetType As Type, ByVal mode As FieldMode, ByVal value As Object) As Object
 			' Fields are found by name and flags only, so each key maps to one FieldInfo. mode
 			' picks read or write, and a write returns Nothing.
 			If target IsNot Nothing AndAlso targetType Is Nothing Then targetType = target.GetType()

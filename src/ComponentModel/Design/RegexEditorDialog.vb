@@ -7,12 +7,12 @@ Namespace RenroNor.ComponentModel.Design
 
     ''' <summary>
     ''' Designer dialog for a pattern and its RegexOptions. The options are edited in a property
-    ''' grid bound to regexSetting1.
+    ''' grid bound to m_regexSetting.
     ''' </summary>
     Friend Class RegexEditorDialog
 
         Private m_regularExpression As String
-        Private regexSetting1 As New RegexSetting
+        Private m_regexSetting As New RegexSetting
 
         Public Sub New()
             MyBase.New()
@@ -55,7 +55,7 @@ Namespace RenroNor.ComponentModel.Design
         End Sub
 
         ''' <summary>
-        ''' Only the pattern is reset. Options changed in the grid stay in regexSetting1, and
+        ''' Only the pattern is reset. Options changed in the grid stay in m_regexSetting, and
         ''' RegularExpression then gives an empty pattern.
         ''' </summary>
         Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -63,7 +63,7 @@ Namespace RenroNor.ComponentModel.Design
         End Sub
 
         Private Sub RegexEditorDialog_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
-            Me.regexGrid.SelectedObject = Me.regexSetting1
+            Me.regexGrid.SelectedObject = Me.m_regexSetting
         End Sub
 
 #Region "Properties"
@@ -73,7 +73,7 @@ Namespace RenroNor.ComponentModel.Design
         ''' </summary>
         Public ReadOnly Property RegularExpression() As Regex
             Get
-                Return New Regex(Me.m_regularExpression, Me.regexSetting1.Options)
+                Return New Regex(Me.m_regularExpression, Me.m_regexSetting.Options)
             End Get
         End Property
 #End Region
@@ -81,7 +81,7 @@ Namespace RenroNor.ComponentModel.Design
 #Region "Internal methods"
         Public Sub SetValuesInternal(ByVal expression As String, ByVal options As RegexOptions)
             Me.m_regularExpression = expression
-            Me.regexSetting1.Options = options
+            Me.m_regexSetting.Options = options
         End Sub
 #End Region
 
@@ -108,9 +108,8 @@ Namespace RenroNor.ComponentModel.Design
             Browsable(True)> _
             Public ReadOnly Property RightToLeft() As Boolean
                 Get
-                    ' True when the RightToLeft bit is set, since Not applies to the whole
-                    ' comparison. For example, RightToLeft Or IgnoreCase gives True.
-                    Return (Not (CType(Me.m_options, Int32) And CType(RegexOptions.RightToLeft, Int32)) = CType(RegexOptions.None, Int32))
+                    ' True when the RightToLeft bit is set, for example for RightToLeft Or IgnoreCase.
+                    Return (Me.m_options And RegexOptions.RightToLeft) <> RegexOptions.None
                 End Get
             End Property
         End Class

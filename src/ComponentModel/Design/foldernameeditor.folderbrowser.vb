@@ -73,10 +73,10 @@ Namespace RenroNor.ComponentModel.Design
 
                 ' The public style and the internal options are OR-ed into the single flag word
                 ' the shell dialog takes.
-                Dim pszPath As Integer = CInt(browser.Style) Or CInt(browser.InternalOptions)
-                ' When bit &H40 of the combined flags is set, OLE is initialised on this thread
+                Dim flags As Integer = CInt(browser.Style) Or CInt(browser.InternalOptions)
+                ' When NewDialogStyle is among the combined flags, OLE is initialised on this thread
                 ' before the dialog opens.
-                If (pszPath And &H40) <> 0 Then
+                If (flags And BrowseInfos.NewDialogStyle) <> 0 Then
                     Application.OleRequired()
                 End If
 
@@ -93,7 +93,7 @@ Namespace RenroNor.ComponentModel.Design
                     bi.hwndOwner = hWndOwner
                     bi.pszDisplayName = retBuffer
                     bi.lpszTitle = browser.Description
-                    bi.ulFlags = pszPath
+                    bi.ulFlags = flags
                     ' No callback is installed, so BrowseCallbackProc is never called from here.
                     bi.lpfn = Nothing
                     bi.lParam = IntPtr.Zero
