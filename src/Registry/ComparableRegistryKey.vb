@@ -183,14 +183,14 @@ Namespace RenroNor.Registry
             ' Only the first match is removed. Without traverse, only direct children are
             ' searched. With traverse, the search goes into each child's subtree before the next
             ' sibling.
-            Dim dlle As DoubleLinkListEnumerator = DirectCast(owner.GetEnumerator, DoubleLinkListEnumerator)
-            Do While dlle.MoveNext
-                Dim frk As ComparableRegistryKey = DirectCast(dlle.Current, ComparableRegistryKey)
+            Dim enumerator As DoubleLinkListEnumerator = DirectCast(owner.GetEnumerator, DoubleLinkListEnumerator)
+            Do While enumerator.MoveNext
+                Dim child As ComparableRegistryKey = DirectCast(enumerator.Current, ComparableRegistryKey)
 
-                If frk.Equals(other) Then
-                    dlle.Remove()
+                If child.Equals(other) Then
+                    enumerator.Remove()
                     Return True
-                ElseIf traverse AndAlso Remove(frk, other, traverse) Then
+                ElseIf traverse AndAlso Remove(child, other, traverse) Then
                     Return True
                 End If
             Loop
@@ -371,8 +371,8 @@ Namespace RenroNor.Registry
         ''' <param name="subKeyName"> Specifies the near registry key path, ex, <b>SOFTWARE\Microssoft\Windows</b> </param>
         Public Sub CaptureRegistry(ByVal machine As String, ByVal baseKey As RegistryHive, ByVal subKeyName As String)
 
-            Dim key1 As RegistryKey = Nothing
-            Dim key2 As RegistryKey = Nothing
+            Dim hiveKey As RegistryKey = Nothing
+            Dim subKey As RegistryKey = Nothing
 
             ' Both Nothing and "." mean this machine; they are turned into its name with a leading
             ' double backslash before the local or remote decision.
@@ -382,20 +382,20 @@ Namespace RenroNor.Registry
 
             Try
                 If SyntaxValidator.IsRemoteMachine(machine) Then
-                    key1 = RegistryDatabase.OpenRemoteBaseKey(baseKey, machine)
+                    hiveKey = RegistryDatabase.OpenRemoteBaseKey(baseKey, machine)
                 Else
-                    key1 = RegistryDatabase.OpenBaseKey(baseKey)
+                    hiveKey = RegistryDatabase.OpenBaseKey(baseKey)
                 End If
-                key2 = key1.OpenSubKey(subKeyName, False)  'read only and no throw on open
-                Me.CaptureRegistry(key2)
+                subKey = hiveKey.OpenSubKey(subKeyName, False)  'read only and no throw on open
+                Me.CaptureRegistry(subKey)
 
             Finally
                 ' The subkey is closed before the base key it was opened from.
-                If key2 IsNot Nothing Then
-                    key2.Close()
+                If subKey IsNot Nothing Then
+                    subKey.Close()
                 End If
-                If key1 IsNot Nothing Then
-                    key1.Close()
+                If hiveKey IsNot Nothing Then
+                    hiveKey.Close()
                 End If
             End Try
         End Sub
@@ -432,9 +432,9 @@ Namespace RenroNor.Registry
                     Keys.InsertTail(New DoubleLink(Keys, other))
 
                 Catch ex As Exception
-                    Dim cs As String = RegistryPathBuilder.Combine(key.ShortName, keyName)
+                    Dim childPath As String = RegistryPathBuilder.Combine(key.ShortName, keyName)
                     Dim other As New ComparableRegistryKey
-                    other.MakeEmptyInstance(Me.BaseKey, cs)
+                    other.MakeEmptyInstance(Me.BaseKey, childPath)
                     Keys.InsertTail(New DoubleLink(Keys, other))
 
                     Me.OnReadException(New RegistryReadExceptionEventArgs(key.MachineName, _
@@ -485,9 +485,9 @@ Namespace RenroNor.Registry
                 ownKey = baseKey.OpenSubKey(Me.CurrentName, False)
                 If ownKey IsNot Nothing Then Me.EvaluateIsEqualNonCapturedRoots(ownKey, callback, state)
 
-                Dim etr As IEnumerator = Me.GetEnumerator
-                Do While etr.MoveNext
-                    EvaluateIsEqualNonCapturedChilds(baseKey, DirectCast(etr.Current, ComparableRegistryKey), callback, state)
+                Dim enumerator As IEnumerator = Me.GetEnumerator
+                Do While enumerator.MoveNext
+                    EvaluateIsEqualNonCapturedChilds(baseKey, DirectCast(enumerator.Current, ComparableRegistryKey), callback, state)
                 Loop
 
             Finally
@@ -527,9 +527,9 @@ Namespace RenroNor.Registry
                     other.EvaluateIsEqualNonCapturedRoots(subKey, callback, state)
                 End If
 
-                Dim en As IEnumerator = other.GetEnumerator
-                Do While en.MoveNext
-                    Dim childOther As ComparableRegistryKey = DirectCast(en.Current, ComparableRegistryKey)
+                Dim enumerator As IEnumerator = other.GetEnumerator
+                Do While enumerator.MoveNext
+                    Dim childOther As ComparableRegistryKey = DirectCast(enumerator.Current, ComparableRegistryKey)
                     Dim childThis As ComparableRegistryKey = Nothing
                     Dim childSubKey As RegistryKey = Nothing
 
@@ -665,11 +665,11 @@ Namespace RenroNor.Registry
                         ' Afterwards the child leaves Keys.
                         If control = -1 Then
                             Dim names As DoubleLinkListEnumerator = Me.Keys.GetEnumerator
-                            Dim nameToLooking As String = RegistryPathBuilder.Combine(Me.CurrentName, names1(index))
+                            Dim departedName As String = RegistryPathBuilder.Combine(Me.CurrentName, names1(index))
                             Dim currentKey As ComparableRegistryKey = Nothing
                             Do While names.MoveNext
                                 currentKey = DirectCast(names.Current, ComparableRegistryKey)
-                                If currentKey.CurrentName = nameToLooking Then
+                                If currentKey.CurrentName = departedName Then
                                     Exit Do
                                 End If
                                 currentKey = Nothing
@@ -694,12 +694,12 @@ Namespace RenroNor.Registry
                         ' is reported as new.
                         If control = -1 Then
                             Dim subKey As RegistryKey = Nothing
-                            Dim sn As String = RegistryPathBuilder.Combine(Me.CurrentName, names2(index))
+                            Dim childPath As String = RegistryPathBuilder.Combine(Me.CurrentName, names2(index))
                             ' Locks are per instance, so this read lock does not block the write
                             ' lock that CopyResources takes on the memento during the comparison.
                             ReadLock()
                             Try
-                                subKey = RegistryDatabase.OpenBaseKey(Me.BaseKey).OpenSubKey(sn, False)
+                                subKey = RegistryDatabase.OpenBaseKey(Me.BaseKey).OpenSubKey(childPath, False)
                                 Dim other As New ComparableRegistryKey
                                 other.CaptureRegistry(subKey)
                                 Keys.InsertTail(New DoubleLink(Keys, other))
@@ -708,7 +708,7 @@ Namespace RenroNor.Registry
                                 memento.EvaluateIsEqualCapturedChilds(other, callback, state)
 
                             Catch
-                                Dim other As New ComparableRegistryKey(Me.BaseKey, sn)
+                                Dim other As New ComparableRegistryKey(Me.BaseKey, childPath)
                                 Keys.InsertTail(New DoubleLink(Keys, other))
                             Finally
                                 ReadUnlock()
@@ -718,16 +718,16 @@ Namespace RenroNor.Registry
                     End If
                 Next
             Else
-                Dim counter As Integer
+                Dim searchIndex As Integer
                 Dim index2 As Integer
 
                 For index As Integer = 0 To names2.Length - 1
                     index2 = 0
 
-                    counter = Array.BinarySearch(names1, names2(index))
+                    searchIndex = Array.BinarySearch(names1, names2(index))
 
                     ' if we dont find the key name in the arrayed names previously created both array names must illustrate keys that differ 
-                    If counter < 0 Then
+                    If searchIndex < 0 Then
 
                         ' A new name that is missing from the old list is paired with an old name
                         ' and reported as a rename. Example: old {A, B}, new {A, C}: C is missing,
@@ -735,15 +735,15 @@ Namespace RenroNor.Registry
                         ' pairing falls back to position and B is reported renamed to C. With
                         ' equal counts, a removal plus an addition is reported as a rename.
                         If names1(index) <> names2(index) Then
-                            Dim num As Integer = Array.IndexOf(names2, names1(index))
+                            Dim position As Integer = Array.IndexOf(names2, names1(index))
 
-                            If num >= 0 Then
-                                index2 = num
+                            If position >= 0 Then
+                                index2 = position
 
-                            ElseIf num = -1 Then
+                            ElseIf position = -1 Then
                                 index2 = index
                             Else
-                                index2 = Not counter
+                                index2 = Not searchIndex
 
                                 If index2 = names1.Length Then
                                     index2 -= 1

@@ -16,15 +16,15 @@ Namespace RenroNor.Registry
             Implements IEnumerator, ICloneable
 
             Private m_baseEnumerator As IEnumerator
-            Private m_temp As IEnumerable
+            Private m_items As IEnumerable
 
             ''' <summary>
             ''' The array must not be Nothing. Keys is filled only by CaptureRegistry,
             ''' MakeEmptyInstance or Merge, so enumerate only after one of them has run.
             ''' </summary>
             Public Sub New(ByVal array As Array)
-                m_temp = array
-                m_baseEnumerator = m_temp.GetEnumerator
+                m_items = array
+                m_baseEnumerator = m_items.GetEnumerator
             End Sub
 
             Public Function Clone() As Object Implements System.ICloneable.Clone
@@ -307,7 +307,7 @@ Namespace RenroNor.Registry
             'Since it's a new copy, we need to buffer the data stored in the previous one.
             buffer = New BigEndianReader(New System.IO.MemoryStream(other.ToArray))
 
-            'Read the lenght of the file
+            'Read the length of the file
             length = buffer.ReadInt64
 
 
@@ -340,13 +340,13 @@ Namespace RenroNor.Registry
             buffer = New BigEndianWriter(New System.IO.MemoryStream(4096), New System.Text.UTF8Encoding)
 
             'Reserve 8 bytes at the beginning because we are going to store here
-            'the lenght of the buffer.
+            'the length of the buffer.
             buffer.Seek(8, System.IO.SeekOrigin.Begin)
 
             'Write the current key from memory
             WriteToBuffer(Me, buffer)
 
-            'Write in the 8 reserved bytes, the lenght of the buffer
+            'Write in the 8 reserved bytes, the length of the buffer
             buffer.Seek(0, System.IO.SeekOrigin.Begin)
             ' The length is read after all writes, so it includes the 8 header bytes. ReadInt64 in
             ' Merge reads it back from the same place.
@@ -418,8 +418,8 @@ Namespace RenroNor.Registry
 
             For i As Integer = 0 To count - 1
                 Dim name As String = reader.ReadString
-                Dim lenght As Integer = reader.ReadInt32
-                data = reader.ReadBytes(lenght)
+                Dim valueLength As Integer = reader.ReadInt32
+                data = reader.ReadBytes(valueLength)
                 Dim valueType As RegistryValueType = CType(reader.ReadInt32, RegistryValueType)
                 key.Values.Add(New ValueEntry(name, data, valueType))
             Next
@@ -492,8 +492,8 @@ Namespace RenroNor.Registry
                     Try
                         ' Pairs m_keyNames(i) with Keys(i), so both arrays must have the same
                         ' length and order.
-                        Using k As RegistryKey = key.CreateSubKey(m_keyNames(i))
-                            Keys(i).WriteToRegistry(k)
+                        Using subKey As RegistryKey = key.CreateSubKey(m_keyNames(i))
+                            Keys(i).WriteToRegistry(subKey)
                         End Using
                     Catch ex As System.Exception
                         OnWriteException(New RegistryWriteExceptionEventArgs(key.MachineName, RegistryDatabase.HiveKeyNames(key.RootKeyName), RegistryPathBuilder.Combine(key.ShortName, m_keyNames(i)), ex))
@@ -722,16 +722,16 @@ Namespace RenroNor.Registry
         End Function
 
         Public Overrides Sub WriteOutRegistry(ByVal writer As ISequenceWriter)
-            Dim write As IXmlSequenceWriter
+            Dim xmlWriter As IXmlSequenceWriter
 
             ' The writer must implement IXmlSequenceWriter, or the cast throws
             ' InvalidCastException.
-            write = CType(writer, IXmlSequenceWriter)
+            xmlWriter = CType(writer, IXmlSequenceWriter)
             OnProcessing(New RegistrySerializationProcessingEventArgs(BaseKey, CurrentName, MachineName, RegistrySerializationDirection.Inbound))
             ' A rooted key becomes a "root" element and every other key a "key" element, each with
             ' a name attribute.
-            write.WriteStartElement(If(IsRooted, "root", "key"))
-            write.WriteAttributeString("name", CurrentName)
+            xmlWriter.WriteStartElement(If(IsRooted, "root", "key"))
+            xmlWriter.WriteAttributeString("name", CurrentName)
 
             If Values IsNot Nothing Then
                 For i As Integer = 0 To Values.Count - 1
@@ -747,8 +747,8 @@ Namespace RenroNor.Registry
 
             ' Closed after the children so that they nest inside this element. The flush runs at
             ' every level.
-            write.WriteEndElement()
-            write.Flush()
+            xmlWriter.WriteEndElement()
+            xmlWriter.Flush()
         End Sub
     End Class
 
