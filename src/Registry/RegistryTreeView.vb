@@ -41,13 +41,13 @@ Namespace RenroNor.Registry
             ' Image index 0 is the first bitmap added in the constructor, the machine icon.
             LocalMachineNode = New TreeNode(Environment.MachineName, 0, 0)
 
-            Dim val As Integer, num As Integer
-            For Each val In HiveValues
+            Dim hiveValue As Integer, index As Integer
+            For Each hiveValue In HiveValues
                 ' Clears the top four bits, e.g. &H80000002 gives 2, which becomes the array
                 ' index.
-                num = val And Not &HF0000000
+                index = hiveValue And Not &HF0000000
 
-                Select Case num
+                Select Case index
                     ' Values whose low part is 4 or above 5 get no node.
                     Case Is < 0, 4, Is > 5
                         Continue For
@@ -56,10 +56,10 @@ Namespace RenroNor.Registry
 
                 ' An empty subkey path stands for the hive root. This constructor uses "." as the
                 ' machine name, meaning the local computer.
-                HiveNodes(num) = New RegistryTreeNode( _
-                    CType(val, RegistryHive), String.Empty, RegistryDatabase.HiveKeyNames(CType(val, RegistryHive)))
-                LocalMachineNode.Nodes.Add(HiveNodes(num))
-            Next val
+                HiveNodes(index) = New RegistryTreeNode( _
+                    CType(hiveValue, RegistryHive), String.Empty, RegistryDatabase.HiveKeyNames(CType(hiveValue, RegistryHive)))
+                LocalMachineNode.Nodes.Add(HiveNodes(index))
+            Next hiveValue
         End Sub
 
         Public Sub New()
@@ -142,30 +142,30 @@ Namespace RenroNor.Registry
             Dim keyNames() As String = Nothing
             Dim baseKey As RegistryKey = Nothing, key As RegistryKey = Nothing
 
-            Dim panret As RegistryTreeNode = CType(node, RegistryTreeNode)
+            Dim parentNode As RegistryTreeNode = CType(node, RegistryTreeNode)
             ' Cleared before the key is opened, so no stale children remain after a failure.
-            panret.Nodes.Clear()
+            parentNode.Nodes.Clear()
             Try
-                baseKey = Me.OpenBaseKey(panret.MachineName, panret.BaseKey)
-                key = baseKey.OpenSubKey(panret.SubKeyPath, False)
+                baseKey = Me.OpenBaseKey(parentNode.MachineName, parentNode.BaseKey)
+                key = baseKey.OpenSubKey(parentNode.SubKeyPath, False)
                 keyNames = key.QuerySubKeyNames()
                 System.Array.Sort(keyNames)
                 Dim i As Integer
                 For i = 0 To keyNames.Length - 1 Step 1
                     ' Each child keeps the parent's machine and hive; only the path grows by one
                     ' key name.
-                    Dim son As New RegistryTreeNode(panret.MachineName, _
-                                                    panret.BaseKey, _
+                    Dim childNode As New RegistryTreeNode(parentNode.MachineName, _
+                                                    parentNode.BaseKey, _
                                                     RegistryPathBuilder.Combine(key.ShortName, keyNames(i)), _
                                                     keyNames(i))
-                    panret.Nodes.Add(son)
+                    parentNode.Nodes.Add(childNode)
                 Next
             Catch ex As Exception
                 ' Only a denied open of the key itself, with key still Nothing, switches the node
                 ' to the no-access image. A failure after the key was opened keeps the icon.
                 If key Is Nothing AndAlso TypeOf ex Is UnauthorizedAccessException Then
-                    panret.ImageIndex = 4
-                    panret.SelectedImageIndex = 4
+                    parentNode.ImageIndex = 4
+                    parentNode.SelectedImageIndex = 4
                 End If
             Finally
                 ' Closed in reverse order of opening, also when an exception occurred.
@@ -280,8 +280,7 @@ Namespace RenroNor.Registry
                 count += 1
             End While
 
-            Dim numChildNodes As Integer = 0
-            numChildNodes = info.MemberCount - count
+            Dim numChildNodes As Integer = info.MemberCount - count
             If numChildNodes < 0 Then
                 Throw New SerializationException()
             End If
@@ -289,8 +288,8 @@ Namespace RenroNor.Registry
             Dim index As Integer
             For index = 0 To numChildNodes - 1 Step 1
                 ' Each child runs this constructor in turn, so the whole subtree is restored.
-                Dim son As TreeNode = CType(info.GetValue(index.ToString(), GetType(RegistryTreeNode)), RegistryTreeNode)
-                Me.Nodes.Add(son)
+                Dim childNode As TreeNode = CType(info.GetValue(index.ToString(), GetType(RegistryTreeNode)), RegistryTreeNode)
+                Me.Nodes.Add(childNode)
             Next index
         End Sub
 
@@ -390,12 +389,10 @@ Namespace RenroNor.Registry
         Public ReadOnly Property Level() As Integer
             Get
                 Dim count As Integer = 0
-                Dim temp As TreeNode = Me
-
-                temp = temp.Parent
-                Do While Not temp Is Nothing
+                Dim ancestor As TreeNode = Me.Parent
+                Do While Not ancestor Is Nothing
                     count += 1
-                    temp = temp.Parent
+                    ancestor = ancestor.Parent
                 Loop
                 Return count
             End Get

@@ -95,15 +95,15 @@ Namespace RenroNor.Registry.Design
         End Function
 
         Public Overrides Function Equals(ByVal value As Object) As Boolean
-            Dim o As SelectionNode
+            Dim other As SelectionNode
 
             ' Requires the exact same type.
             If value Is Nothing OrElse Not Me.GetType Is value.GetType Then Return False
-            o = CType(value, SelectionNode)
+            other = CType(value, SelectionNode)
 
-            Return o.MachineName = MachineName AndAlso _
-                   o.BaseKey = BaseKey AndAlso _
-                   o.SubKeyName = SubKeyName
+            Return other.MachineName = MachineName AndAlso _
+                   other.BaseKey = BaseKey AndAlso _
+                   other.SubKeyName = SubKeyName
 
         End Function
 
@@ -160,20 +160,20 @@ Namespace RenroNor.Registry.Design
             End If
 
             If (destinationType Is GetType(InstanceDescriptor) AndAlso TypeOf value Is SelectionNode) Then
-                Dim sc As SelectionNode = CType(value, SelectionNode)
+                Dim node As SelectionNode = CType(value, SelectionNode)
                 Dim types() As System.Type
-                Dim mem As System.Reflection.MemberInfo
+                Dim member As System.Reflection.MemberInfo
                 Dim args() As Object
 
                 types = New Type() {GetType(String), GetType(RegistryHive), GetType(String)}
-                mem = GetType(SelectionNode).GetConstructor(types)
+                member = GetType(SelectionNode).GetConstructor(types)
 
-                If Not mem Is Nothing AndAlso Not sc Is Nothing AndAlso sc.BaseKey <> 0 Then
-                    args = New Object() {sc.MachineName, sc.BaseKey, sc.SubKeyName}
-                    Return New InstanceDescriptor(mem, args, True)
+                If Not member Is Nothing AndAlso Not node Is Nothing AndAlso node.BaseKey <> 0 Then
+                    args = New Object() {node.MachineName, node.BaseKey, node.SubKeyName}
+                    Return New InstanceDescriptor(member, args, True)
                 Else
-                    mem = GetType(SelectionNode).GetField("Empty")
-                    Return New InstanceDescriptor(mem, Nothing, True)
+                    member = GetType(SelectionNode).GetField("Empty")
+                    Return New InstanceDescriptor(member, Nothing, True)
                 End If
             End If
 
@@ -240,9 +240,9 @@ Namespace RenroNor.Registry.Design
             If destinationType Is GetType(InstanceDescriptor) AndAlso TypeOf value Is System.Text.RegularExpressions.Regex Then
                 Dim regex As System.Text.RegularExpressions.Regex = CType(value, System.Text.RegularExpressions.Regex)
                 Dim types() As System.Type = New Type() {GetType(String), GetType(System.Text.RegularExpressions.RegexOptions)}
-                Dim mem As System.Reflection.MemberInfo = GetType(System.Text.RegularExpressions.Regex).GetConstructor(types)
+                Dim member As System.Reflection.MemberInfo = GetType(System.Text.RegularExpressions.Regex).GetConstructor(types)
                 Dim args() As Object = New Object() {regex.ToString, regex.Options}
-                Return New InstanceDescriptor(mem, args, True)
+                Return New InstanceDescriptor(member, args, True)
             End If
 
             Return MyBase.ConvertTo(context, culture, value, destinationType)

@@ -67,10 +67,10 @@ Namespace RenroNor.Registry.Dialogs
 		End Property
 
 		''' <summary>
-		''' Items whose index is not in excludeIndexes get Visible = Not unvisible, and listed items
+		''' Items whose index is not in excludeIndexes get Visible = Not invisible, and listed items
 		''' keep their state. A Nothing menu changes nothing.
 		''' </summary>
-		Public Sub HideContextMenuItems(ByVal menu As ContextMenu, ByVal unvisible As Boolean, ByVal excludeIndexes() As Integer)
+		Public Sub HideContextMenuItems(ByVal menu As ContextMenu, ByVal invisible As Boolean, ByVal excludeIndexes() As Integer)
 			Dim i As Integer
 			Dim idx As Integer
 
@@ -79,7 +79,7 @@ Namespace RenroNor.Registry.Dialogs
 				' Note: Array.BinarySearch() needs a sorted index array!
 				idx = Array.BinarySearch(excludeIndexes, i)
 				' BinarySearch returns a negative number when the index is not listed.
-				If idx < 0 Then menu.MenuItems(i).Visible = Not unvisible
+				If idx < 0 Then menu.MenuItems(i).Visible = Not invisible
 				i += 1
 			End While
 

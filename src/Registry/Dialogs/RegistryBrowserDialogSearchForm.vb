@@ -45,10 +45,10 @@ Namespace RenroNor.Registry.Dialogs
 
 			baseDialog.registrySearcher.Pattern = New Regex(pattern, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 			baseDialog.registrySearcher.ExcludeSiblingNodes = False
-			' Bits 1, 2 and 4 select keys, values and data: the boxes ticked for this search.
-			baseDialog.registrySearcher.Filter = CType(If(Me.chkKeys.Checked, 1, 0), SearchFilters)
-			baseDialog.registrySearcher.Filter = CType(CInt(baseDialog.registrySearcher.Filter) Or If(Me.chkValues.Checked, 2, 0), SearchFilters)
-			baseDialog.registrySearcher.Filter = CType(CInt(baseDialog.registrySearcher.Filter) Or If(Me.chkData.Checked, 4, 0), SearchFilters)
+			' Key, Value and Data select keys, values and data: the boxes ticked for this search.
+			baseDialog.registrySearcher.Filter = CType(If(Me.chkKeys.Checked, SearchFilters.Key, 0), SearchFilters)
+			baseDialog.registrySearcher.Filter = CType(CInt(baseDialog.registrySearcher.Filter) Or If(Me.chkValues.Checked, SearchFilters.Value, 0), SearchFilters)
+			baseDialog.registrySearcher.Filter = CType(CInt(baseDialog.registrySearcher.Filter) Or If(Me.chkData.Checked, SearchFilters.Data, 0), SearchFilters)
 
 			' Queued with BeginInvoke, so the search dialog opens after this handler returns and
 			' this form has closed.

@@ -20,7 +20,7 @@ Public Class RegistryDialogBase
     ''' When true, the tree is greyed out while a search is being started.
     ''' </summary>
     Private _enabledHidingTree As Boolean
-    Private pathRays() As String
+    Private pathSegments() As String
     ''' <summary>
     ''' Blocks the search worker thread until a match, completion or dialog close releases it.
     ''' </summary>
@@ -156,7 +156,7 @@ Public Class RegistryDialogBase
                 machineHiveMenuItem.Text = If(Not node.IsExpanded, Me.GetCaptionAt(machineHiveMenuItem, 1), Me.GetCaptionAt(machineHiveMenuItem, 0))
 
                 ' Nodes(0) is the local machine, which cannot be disconnected.
-                Me.machineMenu.MenuItems(4).Enabled = If(CType(Me.registryTree.Nodes(0), TreeNode) Is node, False, True)
+                Me.machineMenu.MenuItems(4).Enabled = Me.registryTree.Nodes(0) IsNot node
             Else
                 ' Show the hive key node context menu item except machine node.
                 contextMenu = Me.hiveMenu
@@ -165,7 +165,7 @@ Public Class RegistryDialogBase
             End If
 
             ' A node with no children cannot be expanded or collapsed.
-            machineHiveMenuItem.Enabled = If((node.FirstNode Is Nothing), False, True)
+            machineHiveMenuItem.Enabled = node.FirstNode IsNot Nothing
             contextMenu.Show(Me, clientPoint)
         End If
     End Sub
@@ -179,7 +179,7 @@ Public Class RegistryDialogBase
 
         ' At least two captions are needed, because the item text alternates between the first and
         ' the second.
-        If (captions.Length = 0) OrElse (captions.Length < 2) Then
+        If captions.Length < 2 Then
             Throw New InvalidOperationException("The missing menu item captions or their number does not allow to interchange the item text.")
         End If
         Return captions
@@ -406,15 +406,12 @@ Public Class RegistryDialogBase
 
     Private Sub machineMenu_Disconnect_Click(ByVal sender As Object, ByVal e As EventArgs)
         'Determine clicked node and remove.
-        Dim root As TreeNode = Nothing
         Dim node As TreeNode = TryCast(Me.statusBar.Tag, TreeNode)
-
-        root = node
 
         ' The first root, the local machine, is never removed.
         If ((node IsNot Nothing) AndAlso _
-            (root IsNot CType(registryTree.Nodes(0), TreeNode))) Then
-            registryTree.Nodes.Remove(root)
+            (node IsNot registryTree.Nodes(0))) Then
+            registryTree.Nodes.Remove(node)
 
             'One node for Local Machine is always shown.
             If registryTree.Nodes.Count = 1 Then
@@ -594,7 +591,7 @@ Public Class RegistryDialogBase
         ExpandNodesInPath(e.SubKeyName, node.Nodes, counter, matched)
 
         ' discarding out of scope searching for the next wave.
-        pathRays = Nothing
+        pathSegments = Nothing
     End Sub
 
     Private Sub OnRegistrySearchDialogClosing(ByVal sender As Object, ByVal e As CancelEventArgs)
@@ -617,14 +614,14 @@ Public Class RegistryDialogBase
     End Sub
 
     ''' <summary>
-    ''' The split is cached in pathRays and reused by every recursive call for the same match, so it
+    ''' The split is cached in pathSegments and reused by every recursive call for the same match, so it
     ''' must be cleared before the next match.
     ''' </summary>
-    Private Function GetPathRays(ByVal path As String) As String()
-        If pathRays Is Nothing Then
-            pathRays = path.Split(separators)
+    Private Function GetPathSegments(ByVal path As String) As String()
+        If pathSegments Is Nothing Then
+            pathSegments = path.Split(separators)
         End If
-        Return pathRays
+        Return pathSegments
     End Function
     
     ''' <summary>
@@ -634,7 +631,7 @@ Public Class RegistryDialogBase
     ''' counter 1, and so on until a node's SubKeyPath equals the whole path and is selected.
     ''' </summary>
     Private Sub ExpandNodesInPath(ByVal path As String, ByVal nodes As TreeNodeCollection, ByRef counter As Integer, ByRef matched As Boolean)
-        Dim rays() As String = GetPathRays(path)
+        Dim segments() As String = GetPathSegments(path)
 
         Dim i As Integer = 0
         While Not matched AndAlso (nodes IsNot Nothing) AndAlso (i < nodes.Count)
@@ -645,9 +642,9 @@ Public Class RegistryDialogBase
                 Return
 
             Else
-                Dim ray() As String = CType(nodes(i), RegistryTreeNode).SubKeyPath.Split(separators)
+                Dim nodeSegments() As String = CType(nodes(i), RegistryTreeNode).SubKeyPath.Split(separators)
 
-                If rays(counter) = ray(counter) Then
+                If segments(counter) = nodeSegments(counter) Then
                     ' Children are loaded only when first needed, so a key that has never been
                     ' expanded gets its subnodes before it is searched.
                     If (nodes(i).FirstNode Is Nothing) Then
