@@ -963,12 +963,7 @@ namespace RenroNor.Registry
 					case 10: // REG_RESOURCE_REQUIREMENTS_LIST
 					case 11: // REG_QWORD
 					{
-						if (buffer == null)
-						{
-							throw new ArgumentException("Bad data type.", "data");
-						}
-						Win32ErrorCode = SetValue(valueName, buffer, type);
-						break;
+						throw new ArgumentException("Bad data type.", "data");
 					}
 				}
 			}
